@@ -802,13 +802,13 @@ Module ConstraintHandles
         Return UnwrapAngleNear(radians, 0.0)
     End Function
 
-    ''' Keep a min/max pair so abs(max-min) <= 2pi. When [draggingMin], the fixed handle is [a1]. When dragging max, fixed is [a0].
-    Friend Sub ClampLimitPairBySpan(ByRef a0 As Double, ByRef a1 As Double, draggingMin As Boolean)
+    ''' Keep a min/max pair so abs(max-min) <= 2pi. When [isMinHandle], the fixed handle is [a1]. When dragging max, fixed is [a0].
+    Friend Sub ClampLimitPairBySpan(ByRef a0 As Double, ByRef a1 As Double, isMinHandle As Boolean)
         ' Non-finite inputs become 0 before clamping.
         If Not Double.IsFinite(a0) Then a0 = 0.0
         If Not Double.IsFinite(a1) Then a1 = 0.0
         Dim twoPi As Double = 2.0 * Math.PI
-        If draggingMin Then
+        If isMinHandle Then
             ' Example with max 1.0: dragging min to 1.5 gives 1.0; dragging it to -6.0 (span 7 >
             ' 2π) gives 1.0 - 2π ≈ -5.28.
             If a0 > a1 Then a0 = a1
@@ -985,7 +985,7 @@ Module ConstraintHandles
         Return comp.SlideDisplayValue().ToString("0.###", CultureInfo.InvariantCulture)
     End Function
 
-    Friend Function TryPick(comp As ConstraintNodeComp, vp As RhinoViewport, clientPt As Point, ByRef kind As HandleKind, ByRef pickDistSq As Double) As Boolean
+    Friend Function TryPick(comp As ConstraintNodeComp, vp As RhinoViewport, clientPt As System.Drawing.Point, ByRef kind As HandleKind, ByRef pickDistSq As Double) As Boolean
         kind = HandleKind.None
         pickDistSq = Double.MaxValue
         If comp Is Nothing OrElse vp Is Nothing OrElse Not AnyHandleEnabled(comp) Then Return False

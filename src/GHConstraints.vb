@@ -58,7 +58,7 @@ Friend Class FormConstraintValueBox
         End If
     End Sub
 
-    Public Sub New(screenLocation As Point, owner As ConstraintNodeComp, kind As ConstraintHandles.HandleKind, initialText As String)
+    Public Sub New(screenLocation As System.Drawing.Point, owner As ConstraintNodeComp, kind As ConstraintHandles.HandleKind, initialText As String)
         CloseActive()
         _owner = owner
         _kind = kind
@@ -80,7 +80,7 @@ Friend Class FormConstraintValueBox
         Controls.Add(_box)
         ' The box sits 10 px right of the grip and 24 px up, its own height, so it does not cover
         ' the grip.
-        Dim pt = New Point(screenLocation.X + 10, screenLocation.Y - 24)
+        Dim pt = New System.Drawing.Point(screenLocation.X + 10, screenLocation.Y - 24)
         Dim wa = Screen.GetWorkingArea(pt)
         If pt.X < wa.Left Then pt.X = wa.Left
         If pt.Y < wa.Top Then pt.Y = wa.Top
