@@ -32,8 +32,12 @@ Friend NotInheritable Class Host
     End Function
 
     Friend Function Link(x0 As Double, x1 As Double, canvasX As Single) As ConstraintLinkComp
+        Return Link(Box(x0, x1), canvasX)
+    End Function
+
+    Friend Function Link(geometry As GeometryBase, canvasX As Single) As ConstraintLinkComp
         Dim l = Add(New ConstraintLinkComp(), canvasX, 100)
-        CType(l.Params.Input(0), Object).SetPersistentData(Box(x0, x1))
+        CType(l.Params.Input(0), Object).SetPersistentData(geometry)
         Return l
     End Function
 
@@ -45,6 +49,57 @@ Friend NotInheritable Class Host
 
     Friend Shared Function Box(x0 As Double, x1 As Double) As Brep
         Return Brep.CreateFromBox(New BoundingBox(New Point3d(x0, -1, -1), New Point3d(x1, 1, 1)))
+    End Function
+
+    ''' <summary>A bar 2 units thick around the segment from a to b (along X or Y).</summary>
+    Friend Shared Function Bar(a As Point3d, b As Point3d) As Brep
+        Return Brep.CreateFromBox(New BoundingBox(New Point3d(Math.Min(a.X, b.X) - 1, Math.Min(a.Y, b.Y) - 1, -1), New Point3d(Math.Max(a.X, b.X) + 1, Math.Max(a.Y, b.Y) + 1, 1)))
+    End Function
+
+    ''' <summary>A parallelogram four-bar: ground (base) 0..10 on X, crank and rocker 5 up, coupler on top,
+    ''' a rotating Node at each corner. Returns ground, crank, coupler, rocker, then the Nodes at
+    ''' (0,0), (0,5), (10,5), (10,0).</summary>
+    Friend Function FourBar() As List(Of GraphPartComp)
+        Dim c = {New Point3d(0, 0, 0), New Point3d(0, 5, 0), New Point3d(10, 5, 0), New Point3d(10, 0, 0)}
+        Dim links As New List(Of ConstraintLinkComp) From {Link(Bar(c(3), c(0)), 0)}
+        For i = 0 To 2 : links.Add(Link(Bar(c(i), c(i + 1)), 100 + 100 * i)) : Next
+        links(0).SyncLeader = True
+        Dim parts As New List(Of GraphPartComp)(links)
+        For i = 0 To 3
+            Dim n = Node(c(i), 50 + 100 * i)
+            links(i).ToggleEdgeWith(n, 2, 1)
+            n.ToggleEdgeWith(links((i + 1) Mod 4), 2, 1)
+            parts.Add(n)
+        Next
+        Return parts
+    End Function
+
+    ''' <summary>Clicks the item of the object's context menu that the canvas builds.</summary>
+    Friend Sub ClickMenu(obj As IGH_DocumentObject, text As String)
+        Dim menu = Canvas.BuildObjectMenu(obj.Attributes)
+        Dim item = menu.Items.OfType(Of System.Windows.Forms.ToolStripMenuItem)().Single(Function(i) i.Text = text)
+        Assert.True(item.Enabled, text & " is disabled")
+        item.PerformClick()
+    End Sub
+
+    ''' <summary>Inserts the Node's next ZUI input or output at its canonical index, as the canvas does.</summary>
+    Friend Shared Function Zui(n As ConstraintNodeComp, side As GH_ParameterSide, nick As String) As IGH_Param
+        Dim list = If(side = GH_ParameterSide.Input, n.Params.Input, n.Params.Output)
+        For i = 0 To list.Count
+            If CType(n, IGH_VariableParameterComponent).CanInsertParameter(side, i) Then
+                GH_Canvas.ZuiInsert(n, side, i)
+                Return list.Single(Function(p) p.NickName = nick)
+            End If
+        Next
+        Throw New InvalidOperationException("no ZUI slot")
+    End Function
+
+    ''' <summary>Wires a new top-level parameter holding the values into the input.</summary>
+    Friend Function Wire(Of T As GH_DocumentObject)(input As IGH_Param, source As T, ParamArray values() As Object) As T
+        Add(source, 0, 400)
+        CType(source, Object).SetPersistentData(values)
+        input.AddSource(CType(CObj(source), IGH_Param))
+        Return source
     End Function
 
     Friend Sub Solve()

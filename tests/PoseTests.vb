@@ -1,0 +1,70 @@
+Imports GHConstrains.ConstraintHandles
+
+''' <summary>Job 5: welded clusters, the joint tree from the root, closures fitted automatically.</summary>
+Public Class PoseTests
+
+    <Fact>
+    Public Sub Pose_TurnedJointCarriesTheChild()
+        Using h As New Host()
+            Dim a = h.Link(0, 10, 0)
+            Dim n = h.Node(New Point3d(10, 0, 0), 150)
+            Dim b = h.Link(10, 20, 300)
+            h.ClickMenu(a, "Base (fixed)")
+            a.ToggleEdgeWith(n, 2, 1)
+            n.ToggleEdgeWith(b, 2, 1)
+            n.CommitHandleNumeric(HandleKind.Rotate, 90)
+            Host.Near(New Point3d(10, 10, 0), Host.Moved(b, New Point3d(20, 0, 0)))
+            Host.Near(New Point3d(0, 0, 0), Host.Moved(a, New Point3d(0, 0, 0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Pose_RootIsTheBaseElseTheLeftmostLink()
+        Using h As New Host()
+            Dim a = h.Link(0, 10, 300)
+            Dim n = h.Node(New Point3d(10, 0, 0), 150)
+            Dim b = h.Link(10, 20, 0)
+            a.ToggleEdgeWith(n, 2, 1)
+            n.ToggleEdgeWith(b, 2, 1)
+            ' No base: B sits leftmost on the canvas, so it stays and A turns about the joint.
+            n.CommitHandleNumeric(HandleKind.Rotate, 90)
+            Host.Near(New Point3d(20, 0, 0), Host.Moved(b, New Point3d(20, 0, 0)))
+            Host.Near(New Point3d(10, -10, 0), Host.Moved(a, New Point3d(0, 0, 0)))
+            h.ClickMenu(a, "Base (fixed)")
+            Host.Near(New Point3d(0, 0, 0), Host.Moved(a, New Point3d(0, 0, 0)))
+            Host.Near(New Point3d(10, 10, 0), Host.Moved(b, New Point3d(20, 0, 0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Pose_WeldedLinksMoveAsOneBody()
+        Using h As New Host()
+            Dim a = h.Link(0, 10, 0)
+            Dim n = h.Node(New Point3d(10, 0, 0), 150)
+            Dim b = h.Link(10, 20, 300)
+            Dim c = h.Link(20, 30, 450)
+            a.SyncLeader = True
+            a.ToggleEdgeWith(n, 2, 1)
+            n.ToggleEdgeWith(b, 2, 1)
+            b.ToggleEdgeWith(c, 2, 1)
+            n.CommitHandleNumeric(HandleKind.Rotate, -90)
+            Host.Near(New Point3d(10, -20, 0), Host.Moved(c, New Point3d(30, 0, 0)))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Pose_ClosureStaysShutWhenTheCrankTurns()
+        Using h As New Host()
+            Dim p = h.FourBar()
+            Dim crankJoint = CType(p(4), ConstraintNodeComp)
+            crankJoint.CommitHandleNumeric(HandleKind.Rotate, 330)
+            Assert.True(CType(p(5), ConstraintNodeComp).GraphClosure)
+            Assert.Contains("Closes a kinematic loop — kept closed by the drag solver (DOFs are fitted automatically).", CType(p(5), GH_Component).RuntimeMessages(GH_RuntimeMessageLevel.Remark))
+            ' A parallelogram: the coupler translates with the crank's tip, the rocker turns like the crank.
+            Dim tip As New Point3d(5 * Math.Sin(RhinoMath.ToRadians(30)), 5 * Math.Cos(RhinoMath.ToRadians(30)), 0)
+            Host.Near(tip, Host.Moved(CType(p(1), ConstraintLinkComp), New Point3d(0, 5, 0)), 0.001)
+            Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
+            Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(3), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
+        End Using
+    End Sub
+End Class
