@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Windows.Forms
 Imports Grasshopper
 Imports Grasshopper.GUI.Canvas
 Imports Rhino
@@ -7,19 +8,73 @@ Imports Rhino.Display
 ' Tests share the plug-in's static registries (parts, conduits, idle handlers), so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>The canvas with the user's mouse: presses, moves and releases in canvas coordinates.</summary>
+Friend Class TestCanvas
+    Inherits GH_Canvas
+    Friend Sub Drag(button As MouseButtons, ParamArray pts() As PointF)
+        OnMouseDown(New MouseEventArgs(button, 1, CInt(pts(0).X), CInt(pts(0).Y), 0))
+        For Each p In pts.Skip(1)
+            OnMouseMove(New MouseEventArgs(button, 0, CInt(p.X), CInt(p.Y), 0))
+        Next
+        Dim last = pts(pts.Length - 1)
+        OnMouseUp(New MouseEventArgs(button, 1, CInt(last.X), CInt(last.Y), 0))
+    End Sub
+    Friend Sub ClickAt(p As PointF)
+        Drag(MouseButtons.Left, p)
+    End Sub
+    Friend Function Render() As Bitmap
+        Dim bmp As New Bitmap(Width, Height)
+        Using g = Graphics.FromImage(bmp)
+            OnPaint(New PaintEventArgs(g, ClientRectangle))
+        End Using
+        Return bmp
+    End Function
+End Class
+
+''' <summary>The view with the user's mouse, in client pixels.</summary>
+Friend Class TestView
+    Inherits RhinoView
+    Friend Sub New(doc As RhinoDoc)
+        MyBase.New(doc)
+    End Sub
+    Friend Sub Drag(ParamArray pts() As Point2d)
+        OnMouseDown(New MouseEventArgs(MouseButtons.Left, 1, CInt(pts(0).X), CInt(pts(0).Y), 0))
+        For Each p In pts.Skip(1)
+            OnMouseMove(New MouseEventArgs(MouseButtons.Left, 0, CInt(p.X), CInt(p.Y), 0))
+        Next
+        Dim last = pts(pts.Length - 1)
+        OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, CInt(last.X), CInt(last.Y), 0))
+    End Sub
+    Friend Sub Hover(p As Point2d)
+        OnMouseMove(New MouseEventArgs(MouseButtons.None, 0, CInt(p.X), CInt(p.Y), 0))
+    End Sub
+    ''' <summary>Where a world point shows in the view.</summary>
+    Friend Function At(p As Point3d) As Point2d
+        Return ActiveViewport.WorldToClient(p)
+    End Function
+    Friend Function Render() As Bitmap
+        Dim bmp As New Bitmap(Width, Height)
+        Using g = Graphics.FromImage(bmp)
+            OnPaint(New PaintEventArgs(g, ClientRectangle))
+        End Using
+        Return bmp
+    End Function
+End Class
+
+
 ''' <summary>The host's part for a test: a Rhino document with one view, a Grasshopper document
 ''' on the active canvas, and helpers to add components, give inputs and read outputs.</summary>
 Friend NotInheritable Class Host
     Implements IDisposable
 
     Friend ReadOnly Rhino As New RhinoDoc()
-    Friend ReadOnly View As RhinoView
+    Friend ReadOnly View As TestView
     Friend ReadOnly Doc As New GH_Document()
-    Friend ReadOnly Canvas As New GH_Canvas()
+    Friend ReadOnly Canvas As New TestCanvas()
 
     Friend Sub New()
         RhinoDoc.ActiveDoc = Rhino
-        View = New RhinoView(Rhino) With {.Size = New Size(800, 600)}
+        View = New TestView(Rhino) With {.Size = New Size(800, 600)}
         Canvas.Size = New Size(800, 600)
         Canvas.Document = Doc
         Instances.ActiveCanvas = Canvas
@@ -88,7 +143,7 @@ Friend NotInheritable Class Host
         For i = 0 To list.Count
             If CType(n, IGH_VariableParameterComponent).CanInsertParameter(side, i) Then
                 GH_Canvas.ZuiInsert(n, side, i)
-                Return list.Single(Function(p) p.NickName = nick)
+                Return If(nick Is Nothing, list(i), list.Single(Function(p) p.NickName = nick))
             End If
         Next
         Throw New InvalidOperationException("no ZUI slot")
@@ -100,6 +155,19 @@ Friend NotInheritable Class Host
         CType(source, Object).SetPersistentData(values)
         input.AddSource(CType(CObj(source), IGH_Param))
         Return source
+    End Function
+
+    ''' <summary>The centre of a part's top or bottom grip on the canvas.</summary>
+    Friend Shared Function Grip(part As GH_DocumentObject, top As Boolean) As PointF
+        part.Attributes.PerformLayout()
+        Dim b = part.Attributes.Bounds
+        Return New PointF(b.X + b.Width / 2, If(top, b.Top + 7.5F, b.Bottom - 7.5F))
+    End Function
+
+    Friend Shared Function Body(obj As GH_DocumentObject) As PointF
+        obj.Attributes.PerformLayout()
+        Dim b = obj.Attributes.Bounds
+        Return New PointF(b.X + b.Width * 0.7F, b.Y + b.Height / 2)
     End Function
 
     Friend Sub Solve()

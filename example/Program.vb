@@ -1,0 +1,64 @@
+Imports System.Drawing
+Imports System.Windows.Forms
+Imports Grasshopper
+Imports Grasshopper.GUI.Canvas
+Imports Grasshopper.Kernel
+Imports Grasshopper.Kernel.Parameters
+Imports Grasshopper.Kernel.Special
+Imports Rhino
+Imports Rhino.Display
+Imports Rhino.Geometry
+
+''' <summary>The host's part and no more: a Rhino document with one view and a Grasshopper document
+''' on its canvas in one window, the plug-in's components in a default scene, and the idle loop.</summary>
+Module Program
+    <STAThread>
+    Sub Main(args As String())
+        Application.EnableVisualStyles()
+        Dim info As New GHConstrainsInfo()
+        Dim form As New Form With {.Text = info.Name & " — " & info.Description, .Size = New Size(1400, 800)}
+        Dim rhinoDoc As New RhinoDoc()
+        Dim view As New RhinoView(rhinoDoc) With {.Dock = DockStyle.Fill}
+        view.ActiveViewport.ViewCenter = New Point3d(10, 1, 0)
+        view.ActiveViewport.PixelsPerUnit = 25
+        Dim canvas As New GH_Canvas With {.Dock = DockStyle.Fill}
+        Dim split As New SplitContainer With {.Dock = DockStyle.Fill}
+        split.Panel1.Controls.Add(canvas)
+        split.Panel2.Controls.Add(view)
+        form.Controls.Add(split)
+        AddHandler form.Shown, Sub() split.SplitterDistance = form.ClientSize.Width \ 2
+        Instances.ActiveCanvas = canvas
+        Instances.DocumentEditor = form
+        RhinoDoc.ActiveDoc = rhinoDoc
+
+        Dim doc As New GH_Document()
+        canvas.Document = doc
+        DefaultScene(doc)
+        doc.NewSolution(False)
+
+        ' Rhino raises Idle again and again while nothing happens; a timer tick comes only when
+        ' the window's message queue is empty.
+        Dim idle As New Timer With {.Interval = 40}
+        AddHandler idle.Tick, Sub() RhinoApp.RaiseIdle()
+        idle.Start()
+        Application.Run(form)
+    End Sub
+
+    Private Sub DefaultScene(doc As GH_Document)
+        For Each x In {0, 10}
+            Dim link As New ConstraintLinkComp()
+            link.Attributes.Pivot = New PointF(40 + x * 30, 60)
+            CType(link.Params.Input(0), Param_Geometry).SetPersistentData(Brep.CreateFromBox(New BoundingBox(New Point3d(x, 0, 0), New Point3d(x + 10, 2, 2))))
+            doc.AddObject(link, False)
+        Next
+        Dim node As New ConstraintNodeComp()
+        node.Attributes.Pivot = New PointF(190, 220)
+        CType(node.Params.Input(0), Param_Plane).SetPersistentData(New Plane(New Point3d(10, 1, 1), Vector3d.XAxis, Vector3d.YAxis))
+        doc.AddObject(node, False)
+        Dim slider As New GH_NumberSlider()
+        slider.Slider.Maximum = 360
+        slider.Slider.DecimalPlaces = 1
+        slider.Attributes.Pivot = New PointF(130, 380)
+        doc.AddObject(slider, False)
+    End Sub
+End Module
