@@ -75,6 +75,7 @@ Friend NotInheritable Class Host
     Friend Sub New()
         RhinoDoc.ActiveDoc = Rhino
         View = New TestView(Rhino) With {.Size = New Size(800, 600)}
+        View.ActiveViewport.ViewCenter = New Point3d(10, 0, 0)
         Canvas.Size = New Size(800, 600)
         Canvas.Document = Doc
         Instances.ActiveCanvas = Canvas
@@ -97,7 +98,7 @@ Friend NotInheritable Class Host
     End Function
 
     Friend Function Node(origin As Point3d, canvasX As Single) As ConstraintNodeComp
-        Dim n = Add(New ConstraintNodeComp(), canvasX, 100)
+        Dim n = Add(New ConstraintNodeComp(), canvasX, 250)
         CType(n.Params.Input(0), Object).SetPersistentData(New Plane(origin, Vector3d.XAxis, Vector3d.YAxis))
         Return n
     End Function
@@ -137,16 +138,17 @@ Friend NotInheritable Class Host
         item.PerformClick()
     End Sub
 
-    ''' <summary>Inserts the Node's next ZUI input or output at its canonical index, as the canvas does.</summary>
+    ''' <summary>Inserts the Node's next ZUI inputs or outputs at their canonical index, as the canvas
+    ''' does, until the one named is there (with Nothing: just the next one).</summary>
     Friend Shared Function Zui(n As ConstraintNodeComp, side As GH_ParameterSide, nick As String) As IGH_Param
         Dim list = If(side = GH_ParameterSide.Input, n.Params.Input, n.Params.Output)
-        For i = 0 To list.Count
-            If CType(n, IGH_VariableParameterComponent).CanInsertParameter(side, i) Then
-                GH_Canvas.ZuiInsert(n, side, i)
-                Return If(nick Is Nothing, list(i), list.Single(Function(p) p.NickName = nick))
-            End If
-        Next
-        Throw New InvalidOperationException("no ZUI slot")
+        Do
+            Dim found = list.FirstOrDefault(Function(p) p.NickName = nick)
+            If found IsNot Nothing Then Return found
+            Dim i = Enumerable.Range(0, list.Count + 1).First(Function(k) CType(n, IGH_VariableParameterComponent).CanInsertParameter(side, k))
+            GH_Canvas.ZuiInsert(n, side, i)
+            If nick Is Nothing Then Return list(i)
+        Loop
     End Function
 
     ''' <summary>Wires a new top-level parameter holding the values into the input.</summary>
@@ -168,6 +170,18 @@ Friend NotInheritable Class Host
         obj.Attributes.PerformLayout()
         Dim b = obj.Attributes.Bounds
         Return New PointF(b.X + b.Width * 0.7F, b.Y + b.Height / 2)
+    End Function
+
+    ''' <summary>Link A (base) — rotating Node at (10,0,0) — Link B, as on the canvas.</summary>
+    Friend Function Chain() As List(Of GraphPartComp)
+        Dim a = Link(0, 10, 0)
+        Dim n = Node(New Point3d(10, 0, 0), 150)
+        Dim b = Link(10, 20, 300)
+        a.SyncLeader = True
+        a.ToggleEdgeWith(n, 2, 1)
+        n.ToggleEdgeWith(b, 2, 1)
+        Solve()
+        Return New List(Of GraphPartComp) From {a, n, b}
     End Function
 
     Friend Sub Solve()
