@@ -31,10 +31,37 @@ Module Program
         Instances.DocumentEditor = form
         RhinoDoc.ActiveDoc = rhinoDoc
 
-        Dim doc As New GH_Document()
+        ' A file named on the command line is opened instead of the default scene.
+        Dim path As String = If(args.Length > 0, args(0), Nothing)
+        Dim doc As GH_Document
+        If path IsNot Nothing Then
+            doc = GH_DocumentIO.Open(path)
+        Else
+            doc = New GH_Document()
+            DefaultScene(doc)
+        End If
         canvas.Document = doc
-        DefaultScene(doc)
         doc.NewSolution(False)
+
+        ' Ctrl+S saves (asking for a path the first time); Ctrl+C and Ctrl+V copy and paste the
+        ' selected objects on the canvas.
+        Dim clip As String = Nothing
+        form.KeyPreview = True
+        AddHandler form.KeyDown, Sub(sender, e)
+                                     If e.Control AndAlso e.KeyCode = Keys.S Then
+                                         If path Is Nothing Then
+                                             Using dlg As New SaveFileDialog With {.Filter = "Grasshopper stand-in (*.ghx)|*.ghx"}
+                                                 If dlg.ShowDialog(form) <> DialogResult.OK Then Return
+                                                 path = dlg.FileName
+                                             End Using
+                                         End If
+                                         GH_DocumentIO.Save(doc, path)
+                                     ElseIf e.Control AndAlso e.KeyCode = Keys.C AndAlso canvas.Focused Then
+                                         clip = GH_DocumentIO.Copy(doc)
+                                     ElseIf e.Control AndAlso e.KeyCode = Keys.V AndAlso canvas.Focused AndAlso clip IsNot Nothing Then
+                                         GH_DocumentIO.Paste(doc, clip)
+                                     End If
+                                 End Sub
 
         ' Rhino raises Idle again and again while nothing happens; a timer tick comes only when
         ' the window's message queue is empty.

@@ -236,6 +236,8 @@ Namespace Grasshopper.Kernel
         Property Owner As GH_Component
         Sub CollectData()
         Sub AppendOutput(value As Object)
+        Function PersistentItems() As List(Of IGH_Goo)
+        Sub SetPersistentData(ParamArray values() As Object)
     End Interface
 
     Friend Module ParamTree
@@ -347,7 +349,7 @@ Namespace Grasshopper.Kernel
         End Sub
 
         ''' <summary>Host side: replaces the persistent data with the given values, converted to goo.</summary>
-        Public Sub SetPersistentData(ParamArray values() As Object)
+        Public Sub SetPersistentData(ParamArray values() As Object) Implements IGH_ParamData.SetPersistentData
             PersistentData.Clear()
             For Each v In values
                 Dim g = ToGoo(v)
@@ -367,6 +369,10 @@ Namespace Grasshopper.Kernel
         Friend Overrides Sub ClearData()
             Data.Clear()
         End Sub
+
+        Friend Function PersistentItems() As List(Of IGH_Goo) Implements IGH_ParamData.PersistentItems
+            Return PersistentData.AllData(True).ToList()
+        End Function
 
         ''' <summary>Collects the sources' data, or the persistent data while nothing is wired in.</summary>
         Friend Overridable Sub CollectData() Implements IGH_ParamData.CollectData

@@ -69,7 +69,7 @@ Friend NotInheritable Class Host
 
     Friend ReadOnly Rhino As New RhinoDoc()
     Friend ReadOnly View As TestView
-    Friend ReadOnly Doc As New GH_Document()
+    Friend Doc As New GH_Document()
     Friend ReadOnly Canvas As New TestCanvas()
 
     Friend Sub New()
