@@ -82,7 +82,14 @@ Public Class FileTests
                 Assert.Contains(part, report)
             Next
             Assert.Contains("Exported graph → " & path, CType(p(2), GH_Component).RuntimeMessages(GH_RuntimeMessageLevel.Remark))
+            ' Cancelling writes nothing.
+            File.Delete(path)
+            Using user = Process.Start("bash", "-c ""xdotool search --sync --name 'Export Constraint Graph' windowfocus --sync; sleep 1; xdotool key Escape""")
+                h.ClickMenu(p(1), "Export graph…")
+                user.WaitForExit(10000)
+            End Using
+            Assert.False(File.Exists(path))
+            Assert.Empty(CType(p(1), GH_Component).RuntimeMessages(GH_RuntimeMessageLevel.Remark))
         End Using
-        File.Delete(path)
     End Sub
 End Class
