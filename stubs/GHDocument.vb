@@ -29,7 +29,6 @@ Namespace Grasshopper.Kernel
         ''' <summary>The names of the recorded undo points, oldest first.</summary>
         Public ReadOnly Property UndoHistory As New List(Of String)
 
-        Public Event SolutionStart As GH_SolutionEventHandler
         Public Event SolutionEnd As GH_SolutionEventHandler
 
         Public ReadOnly Property Objects As IList(Of IGH_DocumentObject)
@@ -103,7 +102,6 @@ Namespace Grasshopper.Kernel
                 For Each o In order : o.Expired = True : o.ClearData() : Next
             End If
             SolutionState = GH_ProcessStep.Process
-            RaiseEvent SolutionStart(Me, New GH_SolutionEventArgs())
             Try
                 For Each o In order
                     If o.Expired AndAlso o.Document Is Me Then o.ComputeData()

@@ -417,7 +417,6 @@ Namespace Grasshopper.Kernel
 
         Public ReadOnly Property Params As GH_ComponentParamServer
         Public Property Hidden As Boolean
-        Public Property Message As String
 
         Protected Sub New(name As String, nickname As String, description As String, category As String, subCategory As String)
             MyBase.New(name, nickname, description, category, subCategory)
@@ -560,9 +559,6 @@ Namespace Grasshopper.Kernel
         Public ReadOnly Property Input As New List(Of IGH_Param)
         Public ReadOnly Property Output As New List(Of IGH_Param)
 
-        ''' <summary>Raised by OnParametersChanged, for the canvas.</summary>
-        Public Event ParameterChanged As EventHandler
-
         Friend Sub New(owner As GH_Component)
             _owner = owner
         End Sub
@@ -613,7 +609,6 @@ Namespace Grasshopper.Kernel
 
         Public Sub OnParametersChanged()
             If _owner.Attributes IsNot Nothing Then _owner.Attributes.ExpireLayout()
-            RaiseEvent ParameterChanged(Me, EventArgs.Empty)
         End Sub
     End Class
 

@@ -74,17 +74,6 @@ Namespace Rhino
     End Class
 End Namespace
 
-Namespace Rhino.Runtime
-    ''' <summary>Host runtime facts.</summary>
-    Public NotInheritable Class HostUtils
-        Public Shared ReadOnly Property RunningOnWindows As Boolean
-            Get
-                Return Environment.OSVersion.Platform = PlatformID.Win32NT
-            End Get
-        End Property
-    End Class
-End Namespace
-
 Namespace Rhino.UI
     Public Class MouseCallbackEventArgs
         Inherits EventArgs

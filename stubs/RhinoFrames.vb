@@ -107,12 +107,6 @@ Namespace Rhino.Geometry
             Return FromArray(m)
         End Function
 
-        Public Shared Function Translation(motion As Vector3d) As Transform
-            Dim t = Identity
-            t(0, 3) = motion.X : t(1, 3) = motion.Y : t(2, 3) = motion.Z
-            Return t
-        End Function
-
         ''' <summary>Gauss-Jordan inverse; False when the matrix is singular.</summary>
         Public Function TryGetInverse(ByRef inverseTransform As Transform) As Boolean
             Dim a(3, 7) As Double
@@ -214,10 +208,6 @@ Namespace Rhino.Geometry
             If Not p.IsValid Then Return False
             Origin = p.Origin : XAxis = p.XAxis : YAxis = p.YAxis : ZAxis = p.ZAxis
             Return True
-        End Function
-
-        Public Function ClosestPoint(testPoint As Point3d) As Point3d
-            Return testPoint - ZAxis * ((testPoint - Origin) * ZAxis)
         End Function
     End Structure
 

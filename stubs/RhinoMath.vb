@@ -3,7 +3,6 @@
 Namespace Rhino
     Public NotInheritable Class RhinoMath
         Public Const UnsetValue As Double = -1.23432101234321E+308
-        Public Const ZeroTolerance As Double = 2.3283064365386963E-10
 
         Public Shared Function ToRadians(degrees As Double) As Double
             Return degrees * Math.PI / 180.0
@@ -158,10 +157,6 @@ Namespace Rhino.Geometry
             Dim l = Length
             If l <= 0 OrElse Double.IsInfinity(l) Then Return False
             X /= l : Y /= l : Z /= l
-            Return True
-        End Function
-        Public Function Reverse() As Boolean
-            X = -X : Y = -Y : Z = -Z
             Return True
         End Function
         Public Function Transform(xf As Transform) As Boolean
