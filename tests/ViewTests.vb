@@ -87,6 +87,50 @@ Public Class ViewTests
         End Using
     End Sub
 
+    ''' <summary>A view point where the Node's own picking finds the handle kind.</summary>
+    Private Shared Function Find(h As Host, n As ConstraintNodeComp, kind As HandleKind) As Point2d
+        For x = 0 To h.View.Width - 1 Step 3
+            For y = 0 To h.View.Height - 1 Step 3
+                Dim k = HandleKind.None, d = 0.0
+                If TryPick(n, h.View.ActiveViewport, New Point(x, y), k, d) AndAlso k = kind Then Return New Point2d(x, y)
+            Next
+        Next
+        Throw New Xunit.Sdk.XunitException("no " & kind.ToString() & " handle in view")
+    End Function
+
+    <Fact>
+    Public Sub HandleDrag_BallAndLimitHandles()
+        Using h As New Host()
+            Dim p = h.Chain()
+            Dim n = CType(p(1), ConstraintNodeComp)
+            h.ClickMenu(n, "Draw handles")
+            h.ClickMenu(n, "Limits")
+            h.Canvas.ClickAt(Host.Body(n))
+            ' Dragging the max limit handle back to 45° narrows the range.
+            Dim r = DisplayRadius(n) * LimitRadiusFactor
+            Dim at45 = h.View.At(New Point3d(10 + r / Math.Sqrt(2), r / Math.Sqrt(2), 0))
+            h.View.Drag(Find(h, n, HandleKind.RotateLimitMax), New Point2d(at45.X, at45.Y - 10), at45)
+            Assert.InRange(RhinoMath.ToDegrees(n.LimitMax), 40.0, 50.0)
+            h.ClickMenu(n, "Limits")
+            h.ClickMenu(n, "Allow Ball")
+            h.Solve()
+            Dim start = Find(h, n, HandleKind.BallX)
+            h.View.Drag(start, New Point2d(start.X, start.Y - 20), New Point2d(start.X, start.Y - 40))
+            Dim tx = 0.0, ty = 0.0, tz = 0.0
+            n.GetBallTiltAngles(tx, ty, tz)
+            Assert.NotEqual(0.0, tx, 3)
+            ' The look point sits where the X and Y curves cross; their samples win exact ties, so
+            ' it is picked once Y is off the 15° sample grid. Seen at a slant it stands apart.
+            n.CommitHandleNumeric(HandleKind.BallY, 7)
+            h.View.ActiveViewport.SetCameraDirection(New Vector3d(1, 1, -1), False)
+            Dim look = Find(h, n, HandleKind.BallLook)
+            h.View.Drag(look, New Point2d(look.X + 30, look.Y), New Point2d(look.X + 60, look.Y))
+            Assert.True(n.BallQ.A < 0.999999)
+            ' The ball turns B about the joint, which stays put.
+            Host.Near(New Point3d(10, 0, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(10, 0, 0)))
+        End Using
+    End Sub
+
     Private Shared Function ValueBox() As Form
         Return Application.OpenForms.OfType(Of FormConstraintValueBox)().SingleOrDefault()
     End Function
