@@ -8,16 +8,23 @@ Imports Rhino.Display
 ' Tests share the plug-in's static registries (parts, conduits, idle handlers), so they run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>A press at the first point, moves through the others, a release at the last.</summary>
+Friend Module Mouse
+    Friend Sub Drag(down As Action(Of MouseEventArgs), move As Action(Of MouseEventArgs), up As Action(Of MouseEventArgs), button As MouseButtons, pts As IEnumerable(Of Point))
+        Dim ps = pts.ToList()
+        down(New MouseEventArgs(button, 1, ps(0).X, ps(0).Y, 0))
+        For Each p In ps.Skip(1)
+            move(New MouseEventArgs(button, 0, p.X, p.Y, 0))
+        Next
+        up(New MouseEventArgs(button, 1, ps.Last().X, ps.Last().Y, 0))
+    End Sub
+End Module
+
 ''' <summary>The canvas with the user's mouse: presses, moves and releases in canvas coordinates.</summary>
 Friend Class TestCanvas
     Inherits GH_Canvas
     Friend Sub Drag(button As MouseButtons, ParamArray pts() As PointF)
-        OnMouseDown(New MouseEventArgs(button, 1, CInt(pts(0).X), CInt(pts(0).Y), 0))
-        For Each p In pts.Skip(1)
-            OnMouseMove(New MouseEventArgs(button, 0, CInt(p.X), CInt(p.Y), 0))
-        Next
-        Dim last = pts(pts.Length - 1)
-        OnMouseUp(New MouseEventArgs(button, 1, CInt(last.X), CInt(last.Y), 0))
+        Mouse.Drag(AddressOf OnMouseDown, AddressOf OnMouseMove, AddressOf OnMouseUp, button, pts.Select(Function(p) New Point(CInt(p.X), CInt(p.Y))))
     End Sub
     Friend Sub ClickAt(p As PointF)
         Drag(MouseButtons.Left, p)
@@ -38,12 +45,7 @@ Friend Class TestView
         MyBase.New(doc)
     End Sub
     Friend Sub Drag(ParamArray pts() As Point2d)
-        OnMouseDown(New MouseEventArgs(MouseButtons.Left, 1, CInt(pts(0).X), CInt(pts(0).Y), 0))
-        For Each p In pts.Skip(1)
-            OnMouseMove(New MouseEventArgs(MouseButtons.Left, 0, CInt(p.X), CInt(p.Y), 0))
-        Next
-        Dim last = pts(pts.Length - 1)
-        OnMouseUp(New MouseEventArgs(MouseButtons.Left, 1, CInt(last.X), CInt(last.Y), 0))
+        Mouse.Drag(AddressOf OnMouseDown, AddressOf OnMouseMove, AddressOf OnMouseUp, MouseButtons.Left, pts.Select(Function(p) New Point(CInt(p.X), CInt(p.Y))))
     End Sub
     Friend Sub Hover(p As Point2d)
         OnMouseMove(New MouseEventArgs(MouseButtons.None, 0, CInt(p.X), CInt(p.Y), 0))
