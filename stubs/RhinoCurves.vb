@@ -16,6 +16,16 @@ Namespace Rhino.Geometry
         Public MustOverride Function Transform(xform As Transform) As Boolean
         Public MustOverride Function GetBoundingBox(accurate As Boolean) As BoundingBox
 
+        ''' <summary>Moves every point of a point-based geometry in place.</summary>
+        Friend Shared Function TransformPoints(points As IList(Of Point3d), xform As Transform) As Boolean
+            For k = 0 To points.Count - 1
+                Dim p = points(k)
+                p.Transform(xform)
+                points(k) = p
+            Next
+            Return True
+        End Function
+
         Public Function MakeDeformable() As Boolean
             Return True
         End Function
@@ -232,12 +242,7 @@ Namespace Rhino.Geometry
         End Function
 
         Public Overrides Function Transform(xform As Transform) As Boolean
-            For k = 0 To Pts.Count - 1
-                Dim p = Pts(k)
-                p.Transform(xform)
-                Pts(k) = p
-            Next
-            Return True
+            Return TransformPoints(Pts, xform)
         End Function
 
         Public Overrides Function GetBoundingBox(accurate As Boolean) As BoundingBox
@@ -363,10 +368,7 @@ Namespace Rhino.Geometry
         End Function
 
         Public Overrides Function Transform(xform As Transform) As Boolean
-            For k = 0 To Corners.Length - 1
-                Corners(k).Transform(xform)
-            Next
-            Return True
+            Return TransformPoints(Corners, xform)
         End Function
 
         Public Overrides Function GetBoundingBox(accurate As Boolean) As BoundingBox
@@ -408,12 +410,7 @@ Namespace Rhino.Geometry
         End Function
 
         Public Overrides Function Transform(xform As Transform) As Boolean
-            For k = 0 To Vertices.Count - 1
-                Dim p = Vertices(k)
-                p.Transform(xform)
-                Vertices(k) = p
-            Next
-            Return True
+            Return TransformPoints(Vertices, xform)
         End Function
 
         Public Overrides Function GetBoundingBox(accurate As Boolean) As BoundingBox
