@@ -87,5 +87,17 @@ Module Program
         slider.Slider.DecimalPlaces = 1
         slider.Attributes.Pivot = New PointF(130, 380)
         doc.AddObject(slider, False)
+        ' Parameters on their own, to wire into a Node's inputs: a path, True, a tick step, limits in degrees.
+        Dim crv As New Param_Curve(), bool As New Param_Boolean(), num As New Param_Number(), dom As New Param_Interval()
+        crv.SetPersistentData(New PolylineCurve({New Point3d(10, 1, 1), New Point3d(16, 1, 1), New Point3d(16, 7, 1)}))
+        bool.SetPersistentData(True)
+        num.SetPersistentData(15.0)
+        dom.SetPersistentData(New Interval(-45, 90))
+        Dim y = 60
+        For Each p As GH_DocumentObject In {crv, bool, num, dom}
+            p.Attributes.Pivot = New PointF(540, y)
+            doc.AddObject(p, False)
+            y += 50
+        Next
     End Sub
 End Module

@@ -195,6 +195,7 @@ Namespace Grasshopper.Kernel
         End Function
 
         Private Shared Function XmlToValue(d As XElement) As Object
+            If d.@type = "Boolean" Then Return Boolean.Parse(d.Value)
             Dim n = d.Value.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) Double.Parse(s, Inv)).ToArray()
             Dim p = Enumerable.Range(0, n.Length \ 3).Select(Function(i) New Point3d(n(3 * i), n(3 * i + 1), n(3 * i + 2))).ToList()
             Select Case d.@type
@@ -204,8 +205,7 @@ Namespace Grasshopper.Kernel
                 Case "Polyline" : Return New PolylineCurve(p)
                 Case "Point" : Return New Rhino.Geometry.Point(p(0))
                 Case "Number" : Return n(0)
-                Case "Interval" : Return New Interval(n(0), n(1))
-                Case Else : Return Boolean.Parse(d.Value)
+                Case Else : Return New Interval(n(0), n(1))
             End Select
         End Function
 

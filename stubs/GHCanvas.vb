@@ -33,19 +33,41 @@ Namespace Grasshopper.GUI.Canvas
     End Enum
 
     ''' <summary>A control that shows one document: it paints wires then objects, routes the mouse to
-    ''' the attributes under it, selects, and opens context menus.</summary>
+    ''' the attributes under it, selects, wires outputs into inputs, deletes, shows a component's
+    ''' messages in a tooltip, and opens context menus.</summary>
     Public Class GH_Canvas
         Inherits Control
         Private _doc As Kernel.GH_Document
         Private _captured As Kernel.IGH_Attributes
         Private _dragged As Kernel.IGH_Attributes
         Private _dragFrom As PointF
+        Private _wireFrom As Kernel.IGH_Param
+        Private _wireEnd As PointF
+        Private ReadOnly _tip As New ToolTip()
+        Private ReadOnly _rest As New Timer With {.Interval = 500}
+        Private _tipText As String = ""
+        Private _tipAt As System.Drawing.Point
 
         Public Event DocumentChanged As EventHandler
 
         Public Sub New()
             DoubleBuffered = True
             BackColor = Color.FromArgb(212, 208, 200)
+            AddHandler _rest.Tick, Sub()
+                                       _rest.Stop()
+                                       _tip.Show(_tipText, Me, _tipAt.X + 12, _tipAt.Y + 18)
+                                   End Sub
+        End Sub
+
+        Private Sub HideTip()
+            _rest.Stop()
+            _tip.Hide(Me)
+            _tipText = ""
+        End Sub
+
+        Protected Overrides Sub OnMouseLeave(e As EventArgs)
+            MyBase.OnMouseLeave(e)
+            HideTip()
         End Sub
 
         Public Property Document As Kernel.GH_Document
@@ -69,7 +91,39 @@ Namespace Grasshopper.GUI.Canvas
             For Each ch In {GH_CanvasChannel.Wires, GH_CanvasChannel.Objects}
                 For Each a In atts : a.RenderToCanvas(Me, e.Graphics, ch) : Next
             Next
+            ' A parameter on its own has its output grip on its right edge.
+            For Each p In _doc.Objects.OfType(Of Kernel.IGH_Param)()
+                Dim b = p.Attributes.Bounds
+                e.Graphics.FillEllipse(Brushes.Black, b.Right - 4, b.Top + b.Height / 2 - 4, 8, 8)
+            Next
+            If _wireFrom IsNot Nothing Then
+                Dim sb = _wireFrom.Attributes.Bounds
+                Using pen As New Pen(Color.Black, 2.0F)
+                    e.Graphics.DrawBezier(pen, sb.Right, sb.Top + sb.Height / 2, sb.Right + 40, sb.Top + sb.Height / 2, _wireEnd.X - 40, _wireEnd.Y, _wireEnd.X, _wireEnd.Y)
+                End Using
+            End If
         End Sub
+
+        ''' <summary>The output under the point: a component's output strip, or the right edge of a
+        ''' parameter on its own (a number slider among them).</summary>
+        Private Function OutputAt(p As PointF) As Kernel.IGH_Param
+            For Each o In _doc.Objects.Reverse()
+                o.Attributes.PerformLayout()
+                Dim b = o.Attributes.Bounds
+                Dim c = TryCast(o, Kernel.GH_Component)
+                If c IsNot Nothing Then
+                    Dim hit = c.Params.Output.FirstOrDefault(Function(q) q.Attributes.Bounds.Contains(p))
+                    If hit IsNot Nothing Then Return hit
+                ElseIf TypeOf o Is Kernel.IGH_Param AndAlso New RectangleF(b.Right - 10, b.Top, 10, b.Height).Contains(p) Then
+                    Return CType(o, Kernel.IGH_Param)
+                End If
+            Next
+            Return Nothing
+        End Function
+
+        Private Function InputAt(p As PointF) As Kernel.IGH_Param
+            Return _doc.Objects.OfType(Of Kernel.GH_Component)().SelectMany(Function(c) c.Params.Input).FirstOrDefault(Function(q) q.Attributes.Bounds.Contains(p))
+        End Function
 
         Private Function Hit(p As PointF) As Kernel.IGH_Attributes
             If _doc Is Nothing Then Return Nothing
@@ -87,13 +141,20 @@ Namespace Grasshopper.GUI.Canvas
                 Return
             End If
             If e.Button <> MouseButtons.Left OrElse _doc Is Nothing Then Return
+            HideTip()
+            _wireFrom = OutputAt(p)
+            If _wireFrom IsNot Nothing Then
+                _wireEnd = p
+                Return
+            End If
             If a IsNot Nothing AndAlso a.RespondToMouseDown(Me, New GH_CanvasMouseEvent(e.Button, p)) = GH_ObjectResponse.Capture Then
                 _captured = a
                 Return
             End If
-            ' A press that nothing captured selects the object under the cursor, or clears the selection.
+            ' A press that nothing captured selects the object under the cursor, or clears the selection;
+            ' with Shift it adds the object to the selection.
             For Each o In _doc.Objects
-                If o.Attributes IsNot Nothing AndAlso Not ReferenceEquals(o.Attributes, a) AndAlso o.Attributes.Selected Then o.Attributes.Selected = False
+                If (ModifierKeys And Keys.Shift) = 0 AndAlso o.Attributes IsNot Nothing AndAlso Not ReferenceEquals(o.Attributes, a) AndAlso o.Attributes.Selected Then o.Attributes.Selected = False
             Next
             If a IsNot Nothing Then
                 If Not a.Selected Then a.Selected = True
@@ -105,7 +166,10 @@ Namespace Grasshopper.GUI.Canvas
         Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
             MyBase.OnMouseMove(e)
             Dim p As New PointF(e.X, e.Y)
-            If _captured IsNot Nothing Then
+            If _wireFrom IsNot Nothing Then
+                _wireEnd = p
+                Invalidate()
+            ElseIf _captured IsNot Nothing Then
                 _captured.RespondToMouseMove(Me, New GH_CanvasMouseEvent(e.Button, p))
             ElseIf _dragged IsNot Nothing Then
                 ' Dragging an object's body moves it.
@@ -113,14 +177,48 @@ Namespace Grasshopper.GUI.Canvas
                 _dragFrom = p
                 _dragged.ExpireLayout()
                 Invalidate()
+            ElseIf _doc IsNot Nothing Then
+                ' While the cursor rests on a component, the tooltip shows its runtime messages.
+                Dim a = Hit(p)
+                Dim o = TryCast(If(a Is Nothing, Nothing, a.DocObject), Kernel.GH_ActiveObject)
+                Dim text = If(o Is Nothing, "", String.Join(Environment.NewLine, {Kernel.GH_RuntimeMessageLevel.Error, Kernel.GH_RuntimeMessageLevel.Warning, Kernel.GH_RuntimeMessageLevel.Remark}.
+                    SelectMany(Function(l) o.RuntimeMessages(l).Select(Function(m) l.ToString() & ": " & m))))
+                If text <> _tipText Then
+                    HideTip()
+                    _tipText = text
+                    _tipAt = e.Location
+                    If text <> "" Then _rest.Start()
+                End If
             End If
         End Sub
 
         Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
             MyBase.OnMouseUp(e)
             _dragged = Nothing
+            If _wireFrom IsNot Nothing Then
+                ' Released over another component's input, the output replaces that input's sources.
+                Dim target = InputAt(New PointF(e.X, e.Y))
+                If target IsNot Nothing AndAlso Kernel.TopLevel(target) IsNot Kernel.TopLevel(_wireFrom) Then
+                    For Each s In target.Sources.ToArray() : target.RemoveSource(s) : Next
+                    target.AddSource(_wireFrom)
+                    Kernel.TopLevel(target).ExpireSolution(True)
+                End If
+                _wireFrom = Nothing
+                Invalidate()
+                Return
+            End If
             If _captured Is Nothing Then Return
             If _captured.RespondToMouseUp(Me, New GH_CanvasMouseEvent(e.Button, New PointF(e.X, e.Y))) = GH_ObjectResponse.Release Then _captured = Nothing
+        End Sub
+
+        ''' <summary>The Delete key removes the selected objects from the document.</summary>
+        Protected Overrides Sub OnKeyDown(e As KeyEventArgs)
+            MyBase.OnKeyDown(e)
+            If e.KeyCode <> Keys.Delete OrElse _doc Is Nothing Then Return
+            For Each o In _doc.Objects.Where(Function(x) x.Attributes IsNot Nothing AndAlso x.Attributes.Selected).ToList()
+                _doc.RemoveObject(o, False)
+            Next
+            _doc.NewSolution(False)
         End Sub
 
         ''' <summary>The object's own menu items, then the host's items that insert or remove variable parameters.</summary>

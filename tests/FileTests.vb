@@ -21,6 +21,8 @@ Public Class FileTests
             h.ClickMenu(n, "Limits")
             n.CommitHandleNumeric(HandleKind.RotateLimitMax, 120)
             n.CommitHandleNumeric(HandleKind.Rotate, 60)
+            ' Boolean data goes through the file too: H wired to a parameter holding True.
+            h.Wire(Host.Zui(n, GH_ParameterSide.Input, "H"), New Grasshopper.Kernel.Parameters.Param_Boolean(), True)
             Idle(2)
             Dim before = Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(20, 0, 0))
             GH_DocumentIO.Save(h.Doc, path)
@@ -37,6 +39,8 @@ Public Class FileTests
             Assert.True(n2.HasUserLimits)
             Assert.Equal(120.0, RhinoMath.ToDegrees(n2.LimitMax), 6)
             Assert.Equal(s2.InstanceGuid, n2.DofSliderLinks.Single())
+            Assert.False(n2.DrawHandles)
+            Assert.True(n2.IsHandlesFlagOn())
             Host.Near(before, Host.Moved(CType(b2, ConstraintLinkComp), New Point3d(20, 0, 0)))
             s2.SetSliderValue(90)
             Assert.Equal(90.0, RhinoMath.ToDegrees(n2.DofRotateZ), 6)

@@ -1,6 +1,7 @@
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Job 5: welded clusters, the joint tree from the root, closures fitted automatically.</summary>
+''' <summary>Job 5: welded clusters, the joint tree from the root, closures fitted automatically; job 17:
+''' a removed part leaves the graph.</summary>
 Public Class PoseTests
 
     <Fact>
@@ -65,6 +66,24 @@ Public Class PoseTests
             Host.Near(tip, Host.Moved(CType(p(1), ConstraintLinkComp), New Point3d(0, 5, 0)), 0.001)
             Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
             Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(3), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Remove_PeersDropTheLinksAndTheRestPosesWithoutIt()
+        Using h As New Host()
+            Dim p = h.Chain()
+            Dim n2 = h.Node(New Point3d(20, 0, 0), 450)
+            Dim c = h.Link(20, 30, 600)
+            p(2).ToggleEdgeWith(n2, 2, 1)
+            n2.ToggleEdgeWith(c, 2, 1)
+            h.Doc.RemoveObject(n2, True)
+            Assert.Single(p(2).Edges)
+            Assert.Empty(c.Edges)
+            ' B turns with the joint; C, cut off, stays at rest.
+            CType(p(1), ConstraintNodeComp).CommitHandleNumeric(HandleKind.Rotate, 90)
+            Host.Near(New Point3d(10, 10, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(20, 0, 0)))
+            Host.Near(New Point3d(30, 0, 0), Host.Moved(c, New Point3d(30, 0, 0)))
         End Using
     End Sub
 End Class
