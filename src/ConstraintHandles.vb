@@ -106,6 +106,10 @@ Module ConstraintHandles
             End If
         Finally
             display.EnableDepthTesting(True)
+            Try
+                display.EnableDepthWriting(True)
+            Catch
+            End Try
             display.DepthMode = prevDepth
         End Try
     End Sub

@@ -1093,7 +1093,7 @@ Public Class ConstraintNodeComp
             Dim bPlane As New Plane(Point3d.Origin, fB.XAxis, fB.YAxis)
             Dim q As Quaternion = Quaternion.Rotation(aIdentity, bPlane)
             If q.IsValid Then q.Unitize() : BallQ = q
-            ClampBall() : SyncBallTiltsFromQuat()
+            SyncBallTiltsFromQuat() : ClampBall()
         End If
 
         If AllowSlide Then

@@ -141,10 +141,13 @@ Friend Class FormConstraintValueBox
         txt = txt.Replace("°", "").Trim()
         Dim v As Double
         ' Invariant culture is tried first so "1.5" always works; current culture then accepts
-        ' forms like "1,5". Empty or unparseable text closes without applying a value.
+        ' forms like "1,5". Empty or unparseable text closes without applying a value and ends
+        ' the edit as Escape does.
         If Double.TryParse(txt, NumberStyles.Float, CultureInfo.InvariantCulture, v) OrElse
            Double.TryParse(txt, NumberStyles.Float, CultureInfo.CurrentCulture, v) Then
             If _owner IsNot Nothing Then _owner.CommitHandleNumeric(_kind, v)
+        ElseIf _owner IsNot Nothing Then
+            _owner.EndHandleEdit()
         End If
         DetachCanvasHook()
         _active = Nothing

@@ -369,12 +369,14 @@ Friend NotInheritable Class GraphMouse
                 If Not brep Is Nothing Then
                     ' A Brep is meshed with fast render settings and all its pieces are appended
                     ' into the first mesh. That mesh is created here, so only it is disposed in
-                    ' the Finally; meshes from CurrentGeometry are left alone.
+                    ' the Finally, and each appended piece right after it is appended; meshes from
+                    ' CurrentGeometry are left alone.
                     Dim quick As Mesh() = Mesh.CreateFromBrep(brep, MeshingParameters.FastRenderMesh)
                     If Not quick Is Nothing AndAlso quick.Length > 0 Then
                         ownedMesh = quick(0)
                         For m As Integer = 1 To quick.Length - 1
                             ownedMesh.Append(quick(m))
+                            quick(m).Dispose()
                         Next
                         mesh = ownedMesh
                     End If
@@ -411,11 +413,11 @@ Friend NotInheritable Class GraphMouse
                     End If
                 End If
 
-                ' Every geometry with a valid box, meshes included, also gets a candidate at the
-                ' point where the ray enters its box. The box is padded by 2% of its diagonal,
-                ' never less than 1e-6, so thin or flat parts stay pickable.
+                ' Geometry with no exact test above (not a mesh, curve or point) gets a candidate
+                ' at the point where the ray enters its box. The box is padded by 2% of its
+                ' diagonal, never less than 1e-6, so thin or flat parts stay pickable.
                 Dim bb As BoundingBox = g.GetBoundingBox(True)
-                If bb.IsValid Then
+                If bb.IsValid AndAlso mesh Is Nothing AndAlso curve Is Nothing AndAlso pt Is Nothing Then
                     Dim pad As Double = Math.Max(bb.Diagonal.Length * 0.02, 0.000001)
                     Dim pb As New BoundingBox(bb.Min, bb.Max)
                     pb.Inflate(pad)

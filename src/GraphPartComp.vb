@@ -118,6 +118,9 @@ Public MustInherit Class GraphPartComp
     ' Peers are read from Edges, so they must be resolved before Edges is cleared.
     For Each peer As GraphPartComp In ResolvedPeers()
       peer.RemoveEdgesTo(InstanceGuid)
+      For Each gp As GraphPartComp In peer.CollectGraphMembers()
+        gp.ExpireSolution(False)
+      Next
     Next
     Edges.Clear()
     GraphMouse.Unregister(Me)
@@ -423,6 +426,10 @@ Public MustInherit Class GraphPartComp
       RecordUndoEvent("Constraint graph unlink")
       RemoveEdgesTo(other.InstanceGuid)
       other.RemoveEdgesTo(InstanceGuid)
+      ' The former peer's graph no longer meets this one, so its members are expired too.
+      For Each gp As GraphPartComp In other.CollectGraphMembers()
+        gp.ExpireSolution(False)
+      Next
       ExpireGraphSolutions()
     Else
       Dim thisCN = TryCast(Me, ConstraintNodeComp)
@@ -454,7 +461,9 @@ Public MustInherit Class GraphPartComp
   Friend Sub ClearAllEdges()
     For Each peer As GraphPartComp In ResolvedPeers()
       peer.RemoveEdgesTo(InstanceGuid)
-      peer.ExpireSolution(False)
+      For Each gp As GraphPartComp In peer.CollectGraphMembers()
+        gp.ExpireSolution(False)
+      Next
     Next
     Edges.Clear()
     If Attributes IsNot Nothing Then Attributes.ExpireLayout()

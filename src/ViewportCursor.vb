@@ -42,7 +42,7 @@ Module ViewportCursor
         If _lastCallbackTick = 0 Then
             Return False
         End If
-        Dim elapsed As Integer = Environment.TickCount - _lastCallbackTick
+        Dim elapsed As Long = CLng(Environment.TickCount) - _lastCallbackTick
         Return elapsed >= 0 AndAlso elapsed < RecentCallbackMs
     End Function
 

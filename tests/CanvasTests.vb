@@ -35,6 +35,10 @@ Public Class CanvasTests
             Assert.Equal(2, n.Edges.Count)
             Assert.Empty(c.Edges)
             Assert.Contains("A Node connects at most two Links.", n.RuntimeMessages(GH_RuntimeMessageLevel.Warning))
+            ' Unlinked from the turned Node, B solves again and is back at rest.
+            n.CommitHandleNumeric(HandleKind.Rotate, 90)
+            h.Canvas.Drag(MouseButtons.Left, Host.Grip(n, False), Host.Body(b))
+            Host.Near(New Point3d(20, 0, 0), Host.Moved(b, New Point3d(20, 0, 0)))
         End Using
     End Sub
 
@@ -57,6 +61,15 @@ Public Class CanvasTests
             Assert.Empty(n.Edges)
             Assert.Empty(a.Edges)
             Assert.Empty(b.Edges)
+            ' Cleared in a turned chain, the cut-off part solves again: C follows B back to rest.
+            Dim p = h.Chain()
+            Dim n2 = h.Node(New Point3d(20, 0, 0), 450)
+            Dim c = h.Link(20, 30, 600)
+            p(2).ToggleEdgeWith(n2, 2, 1)
+            n2.ToggleEdgeWith(c, 2, 1)
+            CType(p(1), ConstraintNodeComp).CommitHandleNumeric(HandleKind.Rotate, 90)
+            h.ClickMenu(p(1), "Clear connections")
+            Host.Near(New Point3d(30, 0, 0), Host.Moved(c, New Point3d(30, 0, 0)))
         End Using
     End Sub
 

@@ -66,6 +66,11 @@ Public Class PoseTests
             Host.Near(tip, Host.Moved(CType(p(1), ConstraintLinkComp), New Point3d(0, 5, 0)), 0.001)
             Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
             Host.Near(New Point3d(10 + tip.X, tip.Y, 0), Host.Moved(CType(p(3), ConstraintLinkComp), New Point3d(10, 5, 0)), 0.001)
+            ' A ball closure held to 0..90° stops the crank at 0° on its way to 30°.
+            h.ClickMenu(p(5), "Allow Ball")
+            h.ClickMenu(p(5), "Limits")
+            crankJoint.CommitHandleNumeric(HandleKind.Rotate, 30)
+            Assert.Equal(0.0, RhinoMath.ToDegrees(crankJoint.DofRotateZ), 3)
         End Using
     End Sub
 
@@ -77,10 +82,11 @@ Public Class PoseTests
             Dim c = h.Link(20, 30, 600)
             p(2).ToggleEdgeWith(n2, 2, 1)
             n2.ToggleEdgeWith(c, 2, 1)
+            n2.CommitHandleNumeric(HandleKind.Rotate, 90)
             h.Doc.RemoveObject(n2, True)
             Assert.Single(p(2).Edges)
             Assert.Empty(c.Edges)
-            ' B turns with the joint; C, cut off, stays at rest.
+            ' B turns with the joint; C, cut off from the turned joint, is back at rest.
             CType(p(1), ConstraintNodeComp).CommitHandleNumeric(HandleKind.Rotate, 90)
             Host.Near(New Point3d(10, 10, 0), Host.Moved(CType(p(2), ConstraintLinkComp), New Point3d(20, 0, 0)))
             Host.Near(New Point3d(30, 0, 0), Host.Moved(c, New Point3d(30, 0, 0)))

@@ -18,9 +18,13 @@ Public Class ViewTests
             Dim p = h.Chain()
             Dim b = CType(p(2), ConstraintLinkComp)
             h.Canvas.ClickAt(Host.Body(b))
+            ' A press just beside B picks nothing; a press on B puts the tip on its top face.
+            h.View.Drag(Path(h, New Point3d(18, 1.15, 1), New Point3d(10, 8, 1)))
+            Assert.False(b.HasTipLocal)
             h.View.Drag(Path(h, New Point3d(18, 0, 1), New Point3d(10, 8, 1)))
             Assert.False(b.LiveDrag)
             Assert.True(b.HasTipLocal)
+            Assert.Equal(1.0, b.TipLocal.Z, 6)
             Host.Near(New Point3d(10, 8, 0), Host.Moved(b, New Point3d(18, 0, 0)), 0.05)
             Assert.Equal(90.0, RhinoMath.ToDegrees(CType(p(1), ConstraintNodeComp).DofRotateZ), 0)
         End Using
