@@ -118,9 +118,6 @@ Public MustInherit Class GraphPartComp
     ' Peers are read from Edges, so they must be resolved before Edges is cleared.
     For Each peer As GraphPartComp In ResolvedPeers()
       peer.RemoveEdgesTo(InstanceGuid)
-      For Each gp As GraphPartComp In peer.CollectGraphMembers()
-        gp.ExpireSolution(False)
-      Next
     Next
     Edges.Clear()
     GraphMouse.Unregister(Me)
@@ -409,6 +406,10 @@ Public MustInherit Class GraphPartComp
     Edges.RemoveAll(Function(e) e.OtherId = id)
     If Attributes IsNot Nothing Then Attributes.ExpireLayout()
     BumpGraphTopology()
+    ' The graph left on this side no longer meets that part, so its members solve again.
+    For Each gp As GraphPartComp In CollectGraphMembers()
+      gp.ExpireSolution(False)
+    Next
   End Sub
 
   Friend Sub ToggleEdgeWith(ByVal other As GraphPartComp, ByVal myPort As Integer, ByVal otherPort As Integer)
@@ -426,10 +427,6 @@ Public MustInherit Class GraphPartComp
       RecordUndoEvent("Constraint graph unlink")
       RemoveEdgesTo(other.InstanceGuid)
       other.RemoveEdgesTo(InstanceGuid)
-      ' The former peer's graph no longer meets this one, so its members are expired too.
-      For Each gp As GraphPartComp In other.CollectGraphMembers()
-        gp.ExpireSolution(False)
-      Next
       ExpireGraphSolutions()
     Else
       Dim thisCN = TryCast(Me, ConstraintNodeComp)
@@ -461,9 +458,7 @@ Public MustInherit Class GraphPartComp
   Friend Sub ClearAllEdges()
     For Each peer As GraphPartComp In ResolvedPeers()
       peer.RemoveEdgesTo(InstanceGuid)
-      For Each gp As GraphPartComp In peer.CollectGraphMembers()
-        gp.ExpireSolution(False)
-      Next
+      peer.ExpireSolution(False)
     Next
     Edges.Clear()
     If Attributes IsNot Nothing Then Attributes.ExpireLayout()
