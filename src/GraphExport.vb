@@ -378,10 +378,10 @@ Friend Module GraphExport
     End Function
 
     Private Function PortName(port As Integer) As String
-        ' Any port other than 1 or 2, including 0, prints as "None".
+        ' Any port other than PortTop or PortBottom, including PortNone, prints as "None".
         Select Case port
-            Case 1 : Return "Top"
-            Case 2 : Return "Bottom"
+            Case GraphPartComp.PortTop : Return "Top"
+            Case GraphPartComp.PortBottom : Return "Bottom"
             Case Else : Return "None"
         End Select
     End Function

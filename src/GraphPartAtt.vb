@@ -199,9 +199,9 @@ Public Class GraphPartAtt
     ' the wire colour flip together.
     Private Function GripHasHighlightedEdge(grip As RectangleF) As Boolean
         If _owner Is Nothing OrElse _owner.NeedsCopyRemap() Then Return False
-        ' Grip identity is decided by rect value equality with _topGrip. Port 1 is top, anything
-        ' else is port 2.
-        Dim filterPort As Integer = If(grip = _topGrip, 1, 2)
+        ' Grip identity is decided by rect value equality with _topGrip. That grip is PortTop,
+        ' anything else is PortBottom.
+        Dim filterPort As Integer = If(grip = _topGrip, PortTop, PortBottom)
         Dim doc As GH_Document = _owner.OnPingDocument()
         If doc Is Nothing Then Return False
         For Each edge As GraphEdgeRec In _owner.Edges
@@ -225,7 +225,7 @@ Public Class GraphPartAtt
             ' bottom grip that anchors the slider wires.
             If cnode.HasDofSliderLinks() Then Return True
         End If
-        Dim port As Integer = If(grip = _topGrip, 1, 2)
+        Dim port As Integer = If(grip = _topGrip, PortTop, PortBottom)
         For Each e As GraphEdgeRec In _owner.Edges
             If e.MyPort = port Then Return True
         Next
@@ -386,8 +386,8 @@ Public Class GraphPartAtt
     ' Rubber band during drag-release-wire.
     ' Anchor: the grip the user started from. Dashed pen + small solid end dot.
     Private Sub DrawRubberBand(graphics As Graphics)
-        ' Port 1 anchors at the top grip. Any other value anchors at the bottom grip.
-        Dim srcAnchor As PointF = GripCenter(If(_linkFromPort = 1, _topGrip, _bottomGrip))
+        ' PortTop anchors at the top grip. Any other value anchors at the bottom grip.
+        Dim srcAnchor As PointF = GripCenter(If(_linkFromPort = PortTop, _topGrip, _bottomGrip))
         Using pen As New Pen(JointWireColour, 1.5!)
             pen.DashStyle = DashStyle.Dash
             graphics.DrawLine(pen, srcAnchor, _linkEnd)
@@ -403,7 +403,7 @@ Public Class GraphPartAtt
 
     ' Wire-anchor centre for a port on a part's attribute grip.
     Private Shared Function GripCenterForPort(att As GraphPartAtt, port As Integer) As PointF
-        Return GripCenter(If(port = 1, att._topGrip, att._bottomGrip))
+        Return GripCenter(If(port = PortTop, att._topGrip, att._bottomGrip))
     End Function
 
     ' Wire-anchor centre for port on another part's grip. Falls back to the bottom
@@ -421,13 +421,13 @@ Public Class GraphPartAtt
 
     ' ===== Input handlers — drag from a grip to link =====
     Public Overrides Function RespondToMouseDown(sender As GH_Canvas, e As GH_CanvasMouseEvent) As GH_ObjectResponse
-        ' Port numbering is 1 for the top grip and 2 for the bottom grip, the same numbering as
-        ' the edge records. The bottom check runs second and wins if both grips contain the point.
+        ' The top grip is PortTop and the bottom grip PortBottom, the same numbering as the edge
+        ' records. The bottom check runs second and wins if both grips contain the point.
         If e.Button = System.Windows.Forms.MouseButtons.Left Then
-            Dim hitPort As Integer = 0
-            If _topGrip.Contains(e.CanvasLocation) Then hitPort = 1
-            If _bottomGrip.Contains(e.CanvasLocation) Then hitPort = 2
-            If hitPort <> 0 Then
+            Dim hitPort As Integer = PortNone
+            If _topGrip.Contains(e.CanvasLocation) Then hitPort = PortTop
+            If _bottomGrip.Contains(e.CanvasLocation) Then hitPort = PortBottom
+            If hitPort <> PortNone Then
                 ' Click only arms a drag — the toggle decision lives in MouseUp, once we
                 ' know whether the user released over another part or a number slider.
                 _linking = True
@@ -503,20 +503,20 @@ Public Class GraphPartAtt
 
     ''' <summary>
     ''' A drop on a grip picks that grip's port. Otherwise the body's vertical half decides. For
-    ''' example, body Top 100 and Height 40 give mid 120, so a drop at Y 110 gives port 1. Without
-    ''' target attributes of this type or a laid-out body, the default is port 2.
+    ''' example, body Top 100 and Height 40 give mid 120, so a drop at Y 110 gives PortTop. Without
+    ''' target attributes of this type or a laid-out body, the default is PortBottom.
     ''' </summary>
     Private Shared Function PortAtDropPoint(target As GraphPartComp, pt As PointF) As Integer
         Dim att As GraphPartAtt = TryCast(target.Attributes, GraphPartAtt)
         If att IsNot Nothing Then
-            If att._topGrip.Contains(pt) Then Return 1
-            If att._bottomGrip.Contains(pt) Then Return 2
+            If att._topGrip.Contains(pt) Then Return PortTop
+            If att._bottomGrip.Contains(pt) Then Return PortBottom
             If att._bodyBounds.Height > 0.0! Then
                 Dim mid As Single = att._bodyBounds.Top + att._bodyBounds.Height * 0.5!
-                Return If(pt.Y < mid, 1, 2)
+                Return If(pt.Y < mid, PortTop, PortBottom)
             End If
         End If
-        Return 2
+        Return PortBottom
     End Function
 
     Private Shared Function FindPartAt(canvas As GH_Canvas, pt As PointF) As GraphPartComp

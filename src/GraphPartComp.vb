@@ -571,11 +571,10 @@ Public MustInherit Class GraphPartComp
     If reader.TryGetInt32("GP_EdgeCount", n) Then
       For i As Integer = 0 To n - 1
         Dim id As Guid = Guid.Empty
-        ' An entry with a missing or empty id is skipped. Missing ports read as 0, which is
-        ' PortNone.
+        ' An entry with a missing or empty id is skipped. Missing ports read as PortNone.
         If reader.TryGetGuid("GP_EdgeId_" & i.ToString(), id) AndAlso id <> Guid.Empty Then
-          Dim myPort As Integer = 0
-          Dim otherPort As Integer = 0
+          Dim myPort As Integer = PortNone
+          Dim otherPort As Integer = PortNone
           reader.TryGetInt32("GP_EdgeMyPort_" & i.ToString(), myPort)
           reader.TryGetInt32("GP_EdgeOtherPort_" & i.ToString(), otherPort)
           Edges.Add(New GraphEdgeRec(id, myPort, otherPort))

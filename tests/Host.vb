@@ -125,8 +125,8 @@ Friend NotInheritable Class Host
         Dim parts As New List(Of GraphPartComp)(links)
         For i = 0 To 3
             Dim n = Node(c(i), 50 + 100 * i)
-            links(i).ToggleEdgeWith(n, 2, 1)
-            n.ToggleEdgeWith(links((i + 1) Mod 4), 2, 1)
+            links(i).ToggleEdgeWith(n, PortBottom, PortTop)
+            n.ToggleEdgeWith(links((i + 1) Mod 4), PortBottom, PortTop)
             parts.Add(n)
         Next
         Return parts
@@ -180,8 +180,8 @@ Friend NotInheritable Class Host
         Dim n = Node(New Point3d(10, 0, 0), 150)
         Dim b = Link(10, 20, 300)
         a.SyncLeader = True
-        a.ToggleEdgeWith(n, 2, 1)
-        n.ToggleEdgeWith(b, 2, 1)
+        a.ToggleEdgeWith(n, PortBottom, PortTop)
+        n.ToggleEdgeWith(b, PortBottom, PortTop)
         Solve()
         Return New List(Of GraphPartComp) From {a, n, b}
     End Function
