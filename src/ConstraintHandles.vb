@@ -261,7 +261,7 @@ Module ConstraintHandles
             activeHover = HandleKind.BallY
         Dim drawLook As Color = AxisDrawColour(Color.FromArgb(240, 255, 70, 170), lookHover)
 
-        Dim colZRing As Color = Color.FromArgb(140, CInt(drawZAxis.R), CInt(drawZAxis.G), CInt(drawZAxis.B))
+        Dim colZRing As Color = Color.FromArgb(140, drawZAxis.R, drawZAxis.G, drawZAxis.B)
 
         ' The Z twist ring sits at 82% of the radius. TryPick, DrawTickMarks and
         ' SnapOneBallAxisLimitsIfClose use the same 0.82.
@@ -478,7 +478,7 @@ Module ConstraintHandles
         If Not pl.IsValid Then Return
         Dim cLim As New Circle(pl, rLim)
         If cLim.IsValid Then
-            display.DrawCircle(cLim, Color.FromArgb(120, CInt(limCol.R), CInt(limCol.G), CInt(limCol.B)), 1)
+            display.DrawCircle(cLim, Color.FromArgb(120, limCol.R, limCol.G, limCol.B), 1)
         End If
     End Sub
 
@@ -576,7 +576,7 @@ Module ConstraintHandles
         Dim steps As Integer = Math.Max(8, CInt(Math.Ceiling(Math.Abs(dA) / 0.12)))
         Dim prev As Point3d = PointOnArc(origin, axis, xRef, radius, a0)
         For i As Integer = 1 To steps
-            Dim az As Double = a0 + dA * (i / CDbl(steps))
+            Dim az As Double = a0 + dA * (i / steps)
             Dim cur As Point3d = PointOnArc(origin, axis, xRef, radius, az)
             If prev.IsValid AndAlso cur.IsValid Then display.DrawLine(prev, cur, col, thickness)
             prev = cur

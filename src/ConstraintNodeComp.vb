@@ -1272,9 +1272,9 @@ Public Class ConstraintNodeComp
         Dim lo As Double = 0.0, hi As Double = 0.0
         ConstraintHandles.GetRotateLimitAngles(Me, lo, hi)
 
-        ' The constant is 2π − 1e-6. A limit span of a full turn or more cannot clamp
-        ' anything, so the value is only wrapped.
-        If hi - lo >= 6.283184307179586 Then
+        ' A limit span within 1e-6 of a full turn or more cannot clamp anything, so the value
+        ' is only wrapped.
+        If hi - lo >= 2.0 * Math.PI - 0.000001 Then
             Return ConstraintHandles.WrapAngleToPi(v)
         End If
 
@@ -1998,7 +1998,7 @@ Public Class ConstraintNodeComp
         ' Above 256 marks, only every stride-th one is drawn. Example: 1001 marks give stride
         ' 4, so 251 marks are drawn.
         If kMax - kMin + 1 > MaxMarkers Then
-            Dim stride As Long = CLng(Math.Ceiling((kMax - kMin + 1) / CDbl(MaxMarkers)))
+            Dim stride As Long = CLng(Math.Ceiling((kMax - kMin + 1) / MaxMarkers))
             If stride < 1 Then stride = 1
             Dim k As Long = kMin
             While k <= kMax
@@ -2243,8 +2243,6 @@ Public Class ConstraintNodeComp
             If CurrentAxisDirection.IsValid AndAlso Not CurrentAxisDirection.IsTiny() Then
                 axis = CurrentAxisDirection : axis.Unitize()
             End If
-        ElseIf AllowSlide AndAlso CurrentAxisOrigin.IsValid AndAlso CurrentAxisDirection.IsValid Then
-            CurrentAxisDirection.IsTiny()
         End If
         If Not origin.IsValid Then origin = zeroPlane.Origin
         xRef = ConstraintHandles.RotateRefX(Me, zeroPlane, axis)

@@ -317,7 +317,7 @@ Friend NotInheritable Class GraphMouse
             Case ConstraintHandles.HandleKind.RotateLimitMax
                 ' Without user limits the maximum shown is π/2 radians, i.e. 90 degrees, and the
                 ' minimum shown is 0.
-                Return RhinoMath.ToDegrees(If(node.HasUserLimits, node.LimitMax, 1.5707963267948966)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+                Return RhinoMath.ToDegrees(If(node.HasUserLimits, node.LimitMax, Math.PI / 2.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallX, ConstraintHandles.HandleKind.BallY, ConstraintHandles.HandleKind.BallZ
                 Dim tiltX As Double = 0.0
                 Dim tiltY As Double = 0.0
@@ -330,15 +330,15 @@ Friend NotInheritable Class GraphMouse
             Case ConstraintHandles.HandleKind.BallXLimitMin
                 Return RhinoMath.ToDegrees(If(node.HasUserBallLimitX, node.LimitBallXMin, 0.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallXLimitMax
-                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitX, node.LimitBallXMax, 1.5707963267948966)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitX, node.LimitBallXMax, Math.PI / 2.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallYLimitMin
                 Return RhinoMath.ToDegrees(If(node.HasUserBallLimitY, node.LimitBallYMin, 0.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallYLimitMax
-                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitY, node.LimitBallYMax, 1.5707963267948966)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitY, node.LimitBallYMax, Math.PI / 2.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallZLimitMin
                 Return RhinoMath.ToDegrees(If(node.HasUserBallLimitZ, node.LimitBallZMin, 0.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallZLimitMax
-                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitZ, node.LimitBallZMax, 1.5707963267948966)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+                Return RhinoMath.ToDegrees(If(node.HasUserBallLimitZ, node.LimitBallZMax, Math.PI / 2.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case Else
                 Return ""
         End Select

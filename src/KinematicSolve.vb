@@ -263,7 +263,7 @@ Friend Module KinematicSolve
     Private Sub SolveLm(ByVal model As SyncGraphModel, ByVal prms As List(Of ParamRef),
                         ByVal dragged As ConstraintLinkComp, ByVal tipRest As Point3d,
                         ByVal ray As Ray3d, ByVal viewNormal As Vector3d, ByVal includeDrag As Boolean,
-                        Optional ByVal maxIterations As Integer = 24)
+                        Optional ByVal maxIterations As Integer = KinematicSolve.MaxIterations)
         Dim lambda As Double = 0.001
         For iter As Integer = 1 To maxIterations
             ' The target is rebuilt each iteration from the tip's current position, so the plane
