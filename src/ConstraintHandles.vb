@@ -23,7 +23,7 @@ Module ConstraintHandles
     Friend Const BallLimitRadiusFactor As Double = LimitRadiusFactor
     ''' Radians (~2.5°): limit ends count as merged when their separation is smaller.
     Friend Const LimitMergeEps As Double = 0.044
-    ''' CAD pixels: limit ends closer on screen than this count as one merged control.
+    ''' Client pixels: limit ends closer on screen than this count as one merged control.
     Friend Const LimitSnapPx As Double = 12.0
     ''' When end labels overlap too closely, only the label farther from the current value is drawn.
     Friend Const LimitLabelHidePx As Double = 36.0
@@ -218,8 +218,8 @@ Module ConstraintHandles
                                 zeroPl As Plane, vp As RhinoViewport)
         Dim angX As Double = 0.0
         Dim angY As Double = 0.0
-        Dim achieveZ As Double = 0.0
-        comp.GetBallTiltAngles(angX, angY, achieveZ)
+        Dim angZ As Double = 0.0
+        comp.GetBallTiltAngles(angX, angY, angZ)
 
         Dim xMin As Double = 0.0
         Dim xMax As Double = 0.0
@@ -251,17 +251,17 @@ Module ConstraintHandles
         Dim colX As Color = Color.FromArgb(230, 200, 70, 70)
         Dim colY As Color = Color.FromArgb(230, 70, 160, 90)
         Dim colZ As Color = Color.FromArgb(230, 70, 110, 200)
-        Dim drawXAxis As Color = AxisDrawColour(colX, activeHover = HandleKind.BallX)
-        Dim drawYAxis As Color = AxisDrawColour(colY, activeHover = HandleKind.BallY)
-        Dim drawZAxis As Color = AxisDrawColour(colZ, activeHover = HandleKind.BallZ)
+        Dim xAxisCol As Color = AxisDrawColour(colX, activeHover = HandleKind.BallX)
+        Dim yAxisCol As Color = AxisDrawColour(colY, activeHover = HandleKind.BallY)
+        Dim zAxisCol As Color = AxisDrawColour(colZ, activeHover = HandleKind.BallZ)
 
         ' Hovering either tilt axis also highlights the look line and marker.
         Dim lookHover As Boolean =
             activeHover = HandleKind.BallLook OrElse activeHover = HandleKind.BallX OrElse
             activeHover = HandleKind.BallY
-        Dim drawLook As Color = AxisDrawColour(Color.FromArgb(240, 255, 70, 170), lookHover)
+        Dim lookCol As Color = AxisDrawColour(Color.FromArgb(240, 255, 70, 170), lookHover)
 
-        Dim colZRing As Color = Color.FromArgb(140, drawZAxis.R, drawZAxis.G, drawZAxis.B)
+        Dim colZRing As Color = Color.FromArgb(140, zAxisCol.R, zAxisCol.G, zAxisCol.B)
 
         ' The Z twist ring sits at 82% of the radius. TryPick, DrawTickMarks and
         ' SnapOneBallAxisLimitsIfClose use the same 0.82.
@@ -276,8 +276,8 @@ Module ConstraintHandles
         Dim yLookW As Integer = If(activeHover = HandleKind.BallY, 3, 2)
         ' Each curve holds one tilt at its current value and sweeps the other over its range, so
         ' both pass through the look point.
-        DrawBallSectorIsoCurve(display, zeroPl, radius, xMin, xMax, angY, angY, 32, drawXAxis, xLookW)
-        DrawBallSectorIsoCurve(display, zeroPl, radius, angX, angX, yMin, yMax, 32, drawYAxis, yLookW)
+        DrawBallSectorIsoCurve(display, zeroPl, radius, xMin, xMax, angY, angY, 32, xAxisCol, xLookW)
+        DrawBallSectorIsoCurve(display, zeroPl, radius, angX, angX, yMin, yMax, 32, yAxisCol, yLookW)
 
         If limitUiOn Then
             DrawBallLookLimitTicks(display, zeroPl, radius, xMin, xMax, angY, angY, colX,
@@ -289,27 +289,27 @@ Module ConstraintHandles
         Dim lookPt As Point3d = BallSectorPoint(zeroPl, angX, angY, radius)
         Dim lookDir As Vector3d = lookPt - ballCenter
         If lookDir.Unitize() Then
-            display.DrawLine(ballCenter, lookPt, drawLook, If(activeHover = HandleKind.BallLook, 3, 2))
+            display.DrawLine(ballCenter, lookPt, lookCol, If(activeHover = HandleKind.BallLook, 3, 2))
         End If
         Dim lookMarkerSize As Integer = If(lookHover, 9, 7)
-        display.DrawPoint(lookPt, PointStyle.RoundActivePoint, lookMarkerSize, drawLook)
+        display.DrawPoint(lookPt, PointStyle.RoundActivePoint, lookMarkerSize, lookCol)
 
         ' These offsets are mirrored in TryPick so the labels act as grab points.
-        DrawLabel(display, lookPt, "X " & FormatDeg(angX), drawXAxis, ballCenter, zrAxis, -0.08 * radius, 0.1, True)
-        DrawLabel(display, lookPt, "Y " & FormatDeg(angY), drawYAxis, ballCenter, zrAxis, 0.08 * radius, 0.1, True)
+        DrawLabel(display, lookPt, "X " & FormatDeg(angX), xAxisCol, ballCenter, zrAxis, -0.08 * radius, 0.1, True)
+        DrawLabel(display, lookPt, "Y " & FormatDeg(angY), yAxisCol, ballCenter, zrAxis, 0.08 * radius, 0.1, True)
 
-        DrawBallAxisCircle(display, ballCenter, zrAxis, zrRef, ballZRad, zMin, zMax, drawZAxis, colZRing)
+        DrawBallAxisCircle(display, ballCenter, zrAxis, zrRef, ballZRad, zMin, zMax, zAxisCol, colZRing)
         If limitUiOn Then
             DrawAxisLimitCircle(display, ballCenter, zrAxis, zrRef, ballZLimRad, colZ)
             DrawAxisLimitHandles(display, vp, ballCenter, zrAxis, zrRef, ballZRad, ballZLimRad,
-                                 zMin, zMax, achieveZ, colZ,
+                                 zMin, zMax, angZ, colZ,
                                  activeHover = HandleKind.BallZLimitMin, activeHover = HandleKind.BallZLimitMax)
         End If
         Dim zHover As Boolean = activeHover = HandleKind.BallZ
         Dim zGripSize As Integer = If(zHover, 8, 7)
-        Dim zHandlePt As Point3d = PointOnArc(ballCenter, zrAxis, zrRef, ballZRad, achieveZ)
-        display.DrawPoint(zHandlePt, PointStyle.RoundActivePoint, zGripSize, drawZAxis)
-        DrawLabel(display, zHandlePt, "Z " & FormatDeg(achieveZ), drawZAxis, ballCenter, zrAxis, 0.0, 0.04, True)  ' keep Z text level with the rotation gizmo
+        Dim zHandlePt As Point3d = PointOnArc(ballCenter, zrAxis, zrRef, ballZRad, angZ)
+        display.DrawPoint(zHandlePt, PointStyle.RoundActivePoint, zGripSize, zAxisCol)
+        DrawLabel(display, zHandlePt, "Z " & FormatDeg(angZ), zAxisCol, ballCenter, zrAxis, 0.0, 0.04, True)  ' keep Z text level with the rotation gizmo
     End Sub
 
     Private Function AxisDrawColour(baseCol As Color, hovered As Boolean) As Color
@@ -330,9 +330,9 @@ Module ConstraintHandles
         If p1.IsValid Then display.DrawPoint(p1, PointStyle.RoundActivePoint, If(hoverMax, 8, 5), colMax)
         ' The angle that varies between the two ends is the one labelled: X on the X curve, Y on
         ' the Y curve.
-        Dim slideRepresentativeAngle As Boolean = Math.Abs(axB - axA) > 0.000000001
-        DrawLabel(display, p0, FormatLimitDeg(If(slideRepresentativeAngle, axA, ayA)), colMin, center, Nothing, 0.0, 0.06)
-        DrawLabel(display, p1, FormatLimitDeg(If(slideRepresentativeAngle, axB, ayB)), colMax, center, Nothing, 0.0, 0.06)
+        Dim xVaries As Boolean = Math.Abs(axB - axA) > 0.000000001
+        DrawLabel(display, p0, FormatLimitDeg(If(xVaries, axA, ayA)), colMin, center, Nothing, 0.0, 0.06)
+        DrawLabel(display, p1, FormatLimitDeg(If(xVaries, axB, ayB)), colMax, center, Nothing, 0.0, 0.06)
     End Sub
 
     Private Sub DrawSphereRadialTick(display As DisplayPipeline, origin As Point3d,
@@ -654,16 +654,16 @@ Module ConstraintHandles
                                         a0 As Double, a1 As Double) As Boolean
         ' Near-identical angles already merge (avoids projection jitter while dragging limits together).
         If LimitsAreMerged(a0, a1) Then Return True
-        Dim sspanLo As Double = a0
-        Dim sspanHi As Double = a1
-        If sspanHi < sspanLo Then
-            Dim sswap As Double = sspanLo
-            sspanLo = sspanHi
-            sspanHi = sswap
+        Dim spanLo As Double = a0
+        Dim spanHi As Double = a1
+        If spanHi < spanLo Then
+            Dim swap As Double = spanLo
+            spanLo = spanHi
+            spanHi = swap
         End If
         ' A span within LimitMergeEps of a full turn is never merged, even though its ends land on
         ' the same screen point.
-        If sspanHi - sspanLo >= 2.0 * Math.PI - LimitMergeEps Then Return False
+        If spanHi - spanLo >= 2.0 * Math.PI - LimitMergeEps Then Return False
         If Math.Abs(UnwrapAngleNear(a1, a0) - a0) <= LimitMergeEps Then Return True
         ' Otherwise, ends within 12 client pixels count as merged. With no viewport the distance
         ' is infinite and this is false.
@@ -778,9 +778,9 @@ Module ConstraintHandles
         Dim alt As Vector3d = zeroPl.YAxis - ax * (zeroPl.YAxis * ax)
         If alt.Unitize() Then Return alt
 
-        Dim dummy As Vector3d = Vector3d.CrossProduct(ax, Vector3d.ZAxis)
-        If Not dummy.Unitize() Then dummy = Vector3d.CrossProduct(ax, Vector3d.XAxis)
-        If dummy.Unitize() Then Return dummy
+        Dim perp As Vector3d = Vector3d.CrossProduct(ax, Vector3d.ZAxis)
+        If Not perp.Unitize() Then perp = Vector3d.CrossProduct(ax, Vector3d.XAxis)
+        If perp.Unitize() Then Return perp
 
         Return Vector3d.XAxis
     End Function
@@ -1043,8 +1043,8 @@ Module ConstraintHandles
 
         If comp.IsBallHandleOn() AndAlso comp.AllowBall Then
             Dim bPlane As Plane = BallHandlePlane(comp, zeroPl)
-            Dim angX As Double = 0.0, angY As Double = 0.0, achieveZ As Double = 0.0
-            comp.GetBallTiltAngles(angX, angY, achieveZ)
+            Dim angX As Double = 0.0, angY As Double = 0.0, angZ As Double = 0.0
+            comp.GetBallTiltAngles(angX, angY, angZ)
             Dim ballCenter As Point3d = bPlane.Origin
             Dim zrAxis As Vector3d = Vector3d.Unset, zrRef As Vector3d = Vector3d.Unset
             BallLookTwistFrame(bPlane, angX, angY, zrAxis, zrRef)
@@ -1075,7 +1075,7 @@ Module ConstraintHandles
 
             Dim ballZRad As Double = radius * 0.82
             Dim ballZLimRad As Double = ballZRad * LimitRadiusFactor
-            ConsiderPick(vp, cur, PointOnArc(ballCenter, zrAxis, zrRef, ballZRad, achieveZ),
+            ConsiderPick(vp, cur, PointOnArc(ballCenter, zrAxis, zrRef, ballZRad, angZ),
                          HandleKind.BallZ, bestSq, hit)
             ' The whole Z ring is a grab target for BallZ, sampled at 25 points between the Z
             ' limits.
@@ -1266,14 +1266,14 @@ Module ConstraintHandles
             Case HandleKind.BallZ
                 Dim cachedAngX As Double = 0.0
                 Dim cachedAngY As Double = 0.0
-                Dim cachedAchieveZ As Double = 0.0
-                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAchieveZ)
+                Dim cachedAngZ As Double = 0.0
+                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAngZ)
                 Dim zAxis As Vector3d = Vector3d.Unset
                 Dim zRef As Vector3d = Vector3d.Unset
                 BallLookTwistFrame(bPlane, cachedAngX, cachedAngY, zAxis, zRef)
                 Dim zAng As Double
                 If Not AngleFromRay(bPlane.Origin, zAxis, zRef, rayLine, zAng) Then Return
-                zAng = UnwrapAngleNear(zAng, cachedAchieveZ)
+                zAng = UnwrapAngleNear(zAng, cachedAngZ)
                 zAng = SnapAngleToTickStep(comp, zAng)
                 ' Only the twist changes. X and Y tilt are written back unchanged, and the twist
                 ' frame is the one drawn for the current tilt.
@@ -1281,8 +1281,8 @@ Module ConstraintHandles
             Case HandleKind.BallXLimitMin, HandleKind.BallXLimitMax
                 Dim cachedAngX As Double = 0.0
                 Dim cachedAngY As Double = 0.0
-                Dim cachedAchieveZ As Double = 0.0
-                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAchieveZ)
+                Dim cachedAngZ As Double = 0.0
+                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAngZ)
                 Dim pickAngX As Double = 0.0
                 Dim pickAngY As Double = 0.0
                 If Not TryBallAnglesFromPick(bPlane, radius, rayLine, pickAngX, pickAngY) Then Return
@@ -1298,8 +1298,8 @@ Module ConstraintHandles
             Case HandleKind.BallYLimitMin, HandleKind.BallYLimitMax
                 Dim cachedAngX As Double = 0.0
                 Dim cachedAngY As Double = 0.0
-                Dim cachedAchieveZ As Double = 0.0
-                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAchieveZ)
+                Dim cachedAngZ As Double = 0.0
+                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAngZ)
                 Dim pickAngX As Double = 0.0
                 Dim pickAngY As Double = 0.0
                 If Not TryBallAnglesFromPick(bPlane, radius, rayLine, pickAngX, pickAngY) Then Return
@@ -1313,8 +1313,8 @@ Module ConstraintHandles
             Case HandleKind.BallZLimitMin, HandleKind.BallZLimitMax
                 Dim cachedAngX As Double = 0.0
                 Dim cachedAngY As Double = 0.0
-                Dim cachedAchieveZ As Double = 0.0
-                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAchieveZ)
+                Dim cachedAngZ As Double = 0.0
+                comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAngZ)
                 Dim zAxis As Vector3d = Vector3d.Unset
                 Dim zRef As Vector3d = Vector3d.Unset
                 BallLookTwistFrame(bPlane, cachedAngX, cachedAngY, zAxis, zRef)
@@ -1337,8 +1337,8 @@ Module ConstraintHandles
                                   pickLine As Line, keepX As Boolean, keepY As Boolean)
         Dim cachedAngX As Double = 0.0
         Dim cachedAngY As Double = 0.0
-        Dim cachedAchieveZ As Double = 0.0
-        comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAchieveZ)
+        Dim cachedAngZ As Double = 0.0
+        comp.GetBallTiltAngles(cachedAngX, cachedAngY, cachedAngZ)
         Dim pickAngX As Double = 0.0
         Dim pickAngY As Double = 0.0
         If Not TryBallAnglesFromPick(zeroPl, radius, pickLine, pickAngX, pickAngY) Then Return
@@ -1349,7 +1349,7 @@ Module ConstraintHandles
         Dim aY As Double = If(keepY, cachedAngY, UnwrapAngleNear(pickAngY, cachedAngY))
         aX = SnapAngleToTickStep(comp, aX)
         aY = SnapAngleToTickStep(comp, aY)
-        comp.SetBallTiltAngles(WrapAngleToPi(aX), WrapAngleToPi(aY), cachedAchieveZ)
+        comp.SetBallTiltAngles(WrapAngleToPi(aX), WrapAngleToPi(aY), cachedAngZ)
     End Sub
 
     Private Function TryBallAnglesFromPick(zeroPl As Plane, radius As Double, pickLine As Line,
@@ -1457,18 +1457,18 @@ Module ConstraintHandles
             Dim a0 As Double = -radius * 1.2
             Dim a1 As Double = radius * 1.2
             If comp.RestSlideCurve IsNot Nothing Then
-                Dim tipL As Double = 0.0
+                Dim pathLength As Double = 0.0
                 Try
-                    tipL = comp.RestSlideCurve.GetLength()
+                    pathLength = comp.RestSlideCurve.GetLength()
                 Catch
                     ' A failing length read leaves the range starting and ending at -PathSlide0.
-                    tipL = 0.0
+                    pathLength = 0.0
                 End Try
                 ' On a curve, tick values are relative to PathSlide0. They run from -PathSlide0 to
                 ' length - PathSlide0, and PathSlide0 is added back to get arc length. Example:
                 ' length 10 with PathSlide0 4 gives values -4..6.
                 a0 = -comp.PathSlide0
-                a1 = tipL - comp.PathSlide0
+                a1 = pathLength - comp.PathSlide0
             End If
             For Each tickVal As Double In comp.EnumerateTickDisplayValues(a0, a1)
                 Dim slideAbs As Double = tickVal
@@ -1482,20 +1482,20 @@ Module ConstraintHandles
         If comp.AllowBall AndAlso comp.IsBallHandleOn() Then
             Dim bPlane As Plane = BallHandlePlane(comp, zeroPl)
             Dim ballC As Point3d = bPlane.Origin
-            Dim angX As Double = 0.0, angY As Double = 0.0, achieveZ As Double = 0.0
-            comp.GetBallTiltAngles(angX, angY, achieveZ)
+            Dim angX As Double = 0.0, angY As Double = 0.0, angZ As Double = 0.0
+            comp.GetBallTiltAngles(angX, angY, angZ)
             Dim zrAxis As Vector3d = Vector3d.Unset, zrRef As Vector3d = Vector3d.Unset
             BallLookTwistFrame(bPlane, angX, angY, zrAxis, zrRef)
             Dim ballR As Double = radius * 0.82
-            Dim zL0d As Double = 0.0
-            Dim zL1d As Double = 0.0
+            Dim zL0 As Double = 0.0
+            Dim zL1 As Double = 0.0
             Dim xL0 As Double = 0.0
             Dim xL1 As Double = 0.0
             Dim yL0 As Double = 0.0
             Dim yL1 As Double = 0.0
             GetBallLimitAnglesX(comp, xL0, xL1)
             GetBallLimitAnglesY(comp, yL0, yL1)
-            GetBallLimitAnglesZ(comp, zL0d, zL1d)
+            GetBallLimitAnglesZ(comp, zL0, zL1)
             ' Ball ticks follow the stored limit ranges even when the limit UI is off and the
             ' handles span full turns.
             For Each tickX As Double In comp.EnumerateTickDisplayValues(RhinoMath.ToDegrees(xL0), RhinoMath.ToDegrees(xL1))
@@ -1506,7 +1506,7 @@ Module ConstraintHandles
                 Dim pY As Point3d = BallSectorPoint(bPlane, angX, RhinoMath.ToRadians(tickY), radius)
                 If pY.IsValid Then display.DrawPoint(pY, PointStyle.RoundControlPoint, 2, stepCol)
             Next
-            For Each tickZ As Double In comp.EnumerateTickDisplayValues(RhinoMath.ToDegrees(zL0d), RhinoMath.ToDegrees(zL1d))
+            For Each tickZ As Double In comp.EnumerateTickDisplayValues(RhinoMath.ToDegrees(zL0), RhinoMath.ToDegrees(zL1))
                 Dim pZ As Point3d = PointOnArc(ballC, zrAxis, zrRef, ballR, RhinoMath.ToRadians(tickZ))
                 If pZ.IsValid Then display.DrawPoint(pZ, PointStyle.RoundControlPoint, 2, stepCol)
             Next
@@ -1564,9 +1564,9 @@ Module ConstraintHandles
             comp.LimitMax = a1
         Else
             ' Merged ends both take the mid angle, and the joint value is re-clamped afterwards.
-            Dim mref As Double = LimitMidAngle(a0, a1)
-            comp.LimitMin = mref
-            comp.LimitMax = mref
+            Dim mid As Double = LimitMidAngle(a0, a1)
+            comp.LimitMin = mid
+            comp.LimitMax = mid
             comp.DofRotateZ = WrapAngleToPi(comp.ClampRotate(comp.DofRotateZ))
         End If
     End Sub
@@ -1618,9 +1618,9 @@ Module ConstraintHandles
         Dim a0 As Double = 0.0, a1 As Double = 0.0
         Dim pLo As Point3d = Point3d.Unset
         Dim pHi As Point3d = Point3d.Unset
-        Dim zSt As Vector3d = Vector3d.Unset
-        Dim zRf As Vector3d = Vector3d.Unset
-        Dim rt As Double = 0.0
+        Dim zAxis As Vector3d = Vector3d.Unset
+        Dim zRef As Vector3d = Vector3d.Unset
+        Dim radius As Double = 0.0
         Select Case axis
             Case 0
                 If Not comp.HasUserBallLimitX Then Exit Sub
@@ -1633,9 +1633,9 @@ Module ConstraintHandles
                 GetBallLimitAnglesZ(comp, a0, a1)
         End Select
         If a1 < a0 Then
-            Dim swp As Double = a0
+            Dim swap As Double = a0
             a0 = a1
-            a1 = swp
+            a1 = swap
         End If
         Dim merge As Boolean = LimitsAreMerged(a0, a1)
         If Not merge Then
@@ -1647,21 +1647,21 @@ Module ConstraintHandles
                     Dim bp As Plane = BallHandlePlane(comp, zeroPl)
                     Dim ax As Double = 0.0, ay As Double = 0.0, az As Double = 0.0
                     comp.GetBallTiltAngles(ax, ay, az)
-                    rt = DisplayRadius(comp)
+                    radius = DisplayRadius(comp)
                     If axis = 0 Then
-                        pLo = BallSectorPoint(bp, a0, ay, rt)
-                        pHi = BallSectorPoint(bp, a1, ay, rt)
+                        pLo = BallSectorPoint(bp, a0, ay, radius)
+                        pHi = BallSectorPoint(bp, a1, ay, radius)
                     ElseIf axis = 1 Then
-                        pLo = BallSectorPoint(bp, ax, a0, rt)
-                        pHi = BallSectorPoint(bp, ax, a1, rt)
+                        pLo = BallSectorPoint(bp, ax, a0, radius)
+                        pHi = BallSectorPoint(bp, ax, a1, radius)
                     Else
-                        BallLookTwistFrame(bp, ax, ay, zSt, zRf)
+                        BallLookTwistFrame(bp, ax, ay, zAxis, zRef)
                         ' These screen points must match where DrawBallHandles draws the ends: X/Y
                         ' on the sphere at display radius, Z on the limit ring at 0.82 ×
                         ' LimitRadiusFactor of it.
-                        Dim rll As Double = rt * 0.82 * LimitRadiusFactor
-                        pLo = PointOnArc(bp.Origin, zSt, zRf, rll, a0)
-                        pHi = PointOnArc(bp.Origin, zSt, zRf, rll, a1)
+                        Dim zLimRad As Double = radius * 0.82 * LimitRadiusFactor
+                        pLo = PointOnArc(bp.Origin, zAxis, zRef, zLimRad, a0)
+                        pHi = PointOnArc(bp.Origin, zAxis, zRef, zLimRad, a1)
                     End If
                     merge = LimitsAppearMerged(vp, pLo, pHi, a0, a1)
                 End If
@@ -1676,13 +1676,13 @@ Module ConstraintHandles
                 comp.LimitBallZMin = a0 : comp.LimitBallZMax = a1
             End If
         Else
-            Dim mref As Double = LimitMidAngle(a0, a1)
+            Dim mid As Double = LimitMidAngle(a0, a1)
             If axis = 0 Then
-                comp.LimitBallXMin = mref : comp.LimitBallXMax = mref
+                comp.LimitBallXMin = mid : comp.LimitBallXMax = mid
             ElseIf axis = 1 Then
-                comp.LimitBallYMin = mref : comp.LimitBallYMax = mref
+                comp.LimitBallYMin = mid : comp.LimitBallYMax = mid
             Else
-                comp.LimitBallZMin = mref : comp.LimitBallZMax = mref
+                comp.LimitBallZMin = mid : comp.LimitBallZMax = mid
             End If
             ' Only the merge path re-clamps the ball pose.
             comp.ClampBall()

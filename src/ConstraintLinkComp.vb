@@ -116,13 +116,13 @@ Public Class ConstraintLinkComp
 
         Menu_AppendSeparator(menu)
 
-        Dim itemClearC = Menu_AppendItem(menu, "Clear cache",
+        Dim itemClearCache = Menu_AppendItem(menu, "Clear cache",
                                          AddressOf Menu_ClearCache, True)
-        itemClearC.ToolTipText = "Reset stored DOFs (angle / slide / ball) for every Node in this synced graph."
+        itemClearCache.ToolTipText = "Reset stored DOFs (angle / slide / ball) for every Node in this synced graph."
 
-        Dim itemClearR = Menu_AppendItem(menu, "Clear connections",
+        Dim itemClearConnections = Menu_AppendItem(menu, "Clear connections",
                                          AddressOf Menu_ClearConnections, Edges.Count > 0)
-        itemClearR.ToolTipText = "Remove all graph connections of this Link."
+        itemClearConnections.ToolTipText = "Remove all graph connections of this Link."
 
         Dim itemExport = Menu_AppendItem(menu, "Export graph…",
                                          AddressOf Menu_ExportGraph, True)
@@ -176,8 +176,8 @@ Public Class ConstraintLinkComp
     ''' </summary>
     Private Shared Function TryAsGeometricGoo(goo As IGH_Goo) As IGH_GeometricGoo
         If goo Is Nothing Then Return Nothing
-        Dim geoAlias = TryCast(goo, IGH_GeometricGoo)
-        If geoAlias IsNot Nothing Then Return geoAlias
+        Dim geometric = TryCast(goo, IGH_GeometricGoo)
+        If geometric IsNot Nothing Then Return geometric
         Return GH_Convert.ToGeometricGoo(goo)
     End Function
 
@@ -313,8 +313,8 @@ Public Class ConstraintLinkComp
     ''' unless it is identity. Returns an empty list when no source Goos were captured (caller then uses <see cref="CurrentGeometry"/>).
     ''' </summary>
     Private Function BuildTransformedOutputGoos() As List(Of IGH_GeometricGoo)
-        Dim msgs As New List(Of IGH_GeometricGoo)()
-        If RestSourceGoos Is Nothing OrElse RestSourceGoos.Count = 0 Then Return msgs
+        Dim outGoos As New List(Of IGH_GeometricGoo)()
+        If RestSourceGoos Is Nothing OrElse RestSourceGoos.Count = 0 Then Return outGoos
 
         Dim xf As Transform = CurrentXform
         ' An invalid or identity transform skips transforming, and the output is the plain
@@ -329,9 +329,9 @@ Public Class ConstraintLinkComp
                 ' If Transform returns Nothing, the untransformed clone is output instead.
                 If moved IsNot Nothing Then clone = moved
             End If
-            msgs.Add(clone)
+            outGoos.Add(clone)
         Next
-        Return msgs
+        Return outGoos
     End Function
 
 #End Region

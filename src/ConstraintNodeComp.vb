@@ -1089,9 +1089,9 @@ Public Class ConstraintNodeComp
         If AllowBall Then
             ' Both planes sit at the origin, so the quaternion captures only the orientation
             ' difference between the zero frame and the target frame.
-            Dim aIdentity As New Plane(Point3d.Origin, CurrentZeroPlane.XAxis, CurrentZeroPlane.YAxis)
+            Dim aPlane As New Plane(Point3d.Origin, CurrentZeroPlane.XAxis, CurrentZeroPlane.YAxis)
             Dim bPlane As New Plane(Point3d.Origin, fB.XAxis, fB.YAxis)
-            Dim q As Quaternion = Quaternion.Rotation(aIdentity, bPlane)
+            Dim q As Quaternion = Quaternion.Rotation(aPlane, bPlane)
             If q.IsValid Then q.Unitize() : BallQ = q
             SyncBallTiltsFromQuat() : ClampBall()
         End If
@@ -1139,9 +1139,9 @@ Public Class ConstraintNodeComp
         UpdatePoseFrom(xA)
         Dim posed As Plane = CurrentPosedPlane
         Dim err As Double = posed.Origin.DistanceTo(fB.Origin)
-        Dim qAng As New Plane(Point3d.Origin, posed.XAxis, posed.YAxis)
-        Dim qTgt As New Plane(Point3d.Origin, fB.XAxis, fB.YAxis)
-        Dim qr As Quaternion = Quaternion.Rotation(qAng, qTgt)
+        Dim posedFrame As New Plane(Point3d.Origin, posed.XAxis, posed.YAxis)
+        Dim targetFrame As New Plane(Point3d.Origin, fB.XAxis, fB.YAxis)
+        Dim qr As Quaternion = Quaternion.Rotation(posedFrame, targetFrame)
         ' Fold the residual orientation error to the shortest arc so a
         ' rotation by a whole turn does not count as an error.
         Dim rAng As Double = 0.0, rAx As New Vector3d(0, 0, 1)
@@ -1313,10 +1313,10 @@ Public Class ConstraintNodeComp
         ' Axes without limits stay free. With no ball limits at all, the quaternion is not
         ' read back.
         If HasUserBallLimitX OrElse HasUserBallLimitY OrElse HasUserBallLimitZ Then
-            Dim xDeg As Double = 0.0, yDeg As Double = 0.0, zDeg As Double = 0.0
-            GetBallTiltAngles(xDeg, yDeg, zDeg)
+            Dim xTilt As Double = 0.0, yTilt As Double = 0.0, zTilt As Double = 0.0
+            GetBallTiltAngles(xTilt, yTilt, zTilt)
 
-            Dim xRad As Double = xDeg, yRad As Double = yDeg, zRad As Double = zDeg
+            Dim xRad As Double = xTilt, yRad As Double = yTilt, zRad As Double = zTilt
 
             ' Clamp each axis independently, only where that axis has limits.
             If HasUserBallLimitX Then
@@ -1334,7 +1334,7 @@ Public Class ConstraintNodeComp
             ' SetBallTiltAngles runs only when a clamp moved an angle. An in-range orientation
             ' therefore keeps its quaternion untouched instead of being rebuilt from the
             ' extracted angles. All angles and limits here are radians.
-            If Not (Math.Abs(xRad - xDeg) < 1.0E-12) OrElse Not (Math.Abs(yRad - yDeg) < 1.0E-12) OrElse Not (Math.Abs(zRad - zDeg) < 1.0E-12) Then
+            If Not (Math.Abs(xRad - xTilt) < 1.0E-12) OrElse Not (Math.Abs(yRad - yTilt) < 1.0E-12) OrElse Not (Math.Abs(zRad - zTilt) < 1.0E-12) Then
                 SetBallTiltAngles(xRad, yRad, zRad)
             End If
         End If

@@ -173,12 +173,12 @@ Friend Module GraphExport
         If model.Closures.Count = 0 Then
             sb.AppendLine("(none)")
         Else
-            For Each np As SyncGraphModel.ClosureInfo In model.Closures
-                sb.AppendLine("* node=" & PartLabel(np.Node) _
-                              & "  clusterA=" & np.ClusterA.ToString(inv) _
-                              & "  clusterB=" & np.ClusterB.ToString(inv) _
-                              & "  linkB=" & PartLabel(np.LinkB) _
-                              & "  radiusScale=" & F(np.RadiusScale))
+            For Each closure As SyncGraphModel.ClosureInfo In model.Closures
+                sb.AppendLine("* node=" & PartLabel(closure.Node) _
+                              & "  clusterA=" & closure.ClusterA.ToString(inv) _
+                              & "  clusterB=" & closure.ClusterB.ToString(inv) _
+                              & "  linkB=" & PartLabel(closure.LinkB) _
+                              & "  radiusScale=" & F(closure.RadiusScale))
             Next
         End If
         sb.AppendLine()

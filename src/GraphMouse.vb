@@ -169,14 +169,14 @@ Friend NotInheritable Class GraphMouse
         ' cleared.
         If bestLink Is Nothing OrElse Not bestW.IsValid Then Return
 
-        Dim tipW As Transform = bestLink.CurrentXform
+        Dim toLocal As Transform = bestLink.CurrentXform
         ' TryGetInverse writes the inverse of the link's current transform into the same variable,
         ' so tipAtPick is the picked world point expressed in the link's local frame. If the
         ' transform is invalid or singular, identity is used and the world point is kept as the
         ' local tip.
-        If Not tipW.IsValid OrElse Not tipW.TryGetInverse(tipW) Then tipW = Transform.Identity
+        If Not toLocal.IsValid OrElse Not toLocal.TryGetInverse(toLocal) Then toLocal = Transform.Identity
         Dim tipAtPick As Point3d = bestW
-        tipAtPick.Transform(tipW)
+        tipAtPick.Transform(toLocal)
         ' Only the picked link may carry a tip in its graph: every other link reached through
         ' CollectGraphMembers loses HasTipLocal before this one is set.
         For Each member As GraphPartComp In bestLink.CollectGraphMembers()
@@ -286,7 +286,7 @@ Friend NotInheritable Class GraphMouse
                     ' Cursor.Position is in screen coordinates, unlike the viewport-relative point
                     ' stored in _downClient.
                     Dim mouseAbs As System.Drawing.Point = Cursor.Position
-                    Dim _fmt As New FormConstraintValueBox(mouseAbs, nodeHit, hkHit, txt)
+                    Dim valueBox As New FormConstraintValueBox(mouseAbs, nodeHit, hkHit, txt)
                 End If
             Else
                 nodeHit.EndHandleEdit()
@@ -323,10 +323,10 @@ Friend NotInheritable Class GraphMouse
                 Dim tiltY As Double = 0.0
                 Dim tiltZ As Double = 0.0
                 node.GetBallTiltAngles(tiltX, tiltY, tiltZ)
-                Dim worldTiltRad As Double = tiltX
-                If kind = ConstraintHandles.HandleKind.BallY Then worldTiltRad = tiltY
-                If kind = ConstraintHandles.HandleKind.BallZ Then worldTiltRad = tiltZ
-                Return ConstraintHandles.WrapDeg0To360(RhinoMath.ToDegrees(worldTiltRad)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
+                Dim tiltRad As Double = tiltX
+                If kind = ConstraintHandles.HandleKind.BallY Then tiltRad = tiltY
+                If kind = ConstraintHandles.HandleKind.BallZ Then tiltRad = tiltZ
+                Return ConstraintHandles.WrapDeg0To360(RhinoMath.ToDegrees(tiltRad)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallXLimitMin
                 Return RhinoMath.ToDegrees(If(node.HasUserBallLimitX, node.LimitBallXMin, 0.0)).ToString("0.##", Globalization.CultureInfo.InvariantCulture)
             Case ConstraintHandles.HandleKind.BallXLimitMax

@@ -307,7 +307,7 @@ Public Class GraphPartAtt
             ' Anchor wires at the grip the edge claims on each side: myPort on self,
             ' otherPort on the peer.
             Dim a As PointF = GripCenterForPort(Me, edge.MyPort)
-            Dim b2 As PointF = GripCenterOf(other, edge.OtherPort)
+            Dim b As PointF = GripCenterOf(other, edge.OtherPort)
             ' Thick solid pink wire when this edge touches a selected part;
             ' otherwise a thin dashed wire in the edge colour.
             Dim isHot As Boolean = _owner.IsSelectedOnCanvas() OrElse other.IsSelectedOnCanvas()
@@ -315,7 +315,7 @@ Public Class GraphPartAtt
             Dim wireWidth As Single = If(isHot, 2.6!, 1.4!)
             Using pen As New Pen(wireColour, wireWidth)
                 pen.DashStyle = If(isHot, DashStyle.Solid, DashStyle.Dash)
-                graphics.DrawLine(pen, a, b2)
+                graphics.DrawLine(pen, a, b)
             End Using
         Next
     End Sub

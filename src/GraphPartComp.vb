@@ -35,7 +35,7 @@ Public MustInherit Class GraphPartComp
   End Structure
 
   Friend Edges As New List(Of GraphEdgeRec)
-  Friend SyncLeader As Boolean = False  'Not in UI
+  Friend SyncLeader As Boolean = False  'Base (fixed) in the Link menu
   Friend LockUnselected As Boolean = True  'UI Locked/UnLocked
   Friend LiveDrag As Boolean = False
   Friend SuppressClosureRepair As Boolean = False

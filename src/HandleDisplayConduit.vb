@@ -49,7 +49,7 @@ Friend NotInheritable Class HandleDisplayConduit
         Dim dp As DisplayPipeline = e.Display
         ' AlwaysInFront with depth testing and writing off, so scene content
         ' can't occlude the HUD; the previous state is restored afterwards.
-        Dim sDepth As DepthMode = dp.DepthMode
+        Dim prevDepth As DepthMode = dp.DepthMode
         dp.DepthMode = DepthMode.AlwaysInFront
         dp.EnableDepthTesting(False)
         ' A throw from turning depth writing off is swallowed so the HUD still draws.
@@ -71,7 +71,7 @@ Friend NotInheritable Class HandleDisplayConduit
             Catch
             End Try
             dp.EnableDepthTesting(True)
-            dp.DepthMode = sDepth
+            dp.DepthMode = prevDepth
         End Try
     End Sub
 End Class

@@ -104,8 +104,8 @@ Friend Module KinematicSolve
             ' takes precedence over rotate.
             If j.AllowRotate AndAlso Not j.AllowBall Then
                 Dim a As Double = j.DofRotateZ
-                Dim ash As Double = j.ClampRotate(j.SnapAngleRadiansToTicks(a))
-                If Math.Abs(ash - a) > 0.000000000001 Then j.DofRotateZ = ash : moved = True
+                Dim snapped As Double = j.ClampRotate(j.SnapAngleRadiansToTicks(a))
+                If Math.Abs(snapped - a) > 0.000000000001 Then j.DofRotateZ = snapped : moved = True
             End If
             If j.AllowBall Then
                 Dim tx As Double = 0.0 : Dim ty As Double = 0.0 : Dim tz As Double = 0.0
@@ -274,9 +274,9 @@ Friend Module KinematicSolve
                 tWorld = TipTarget(ray, tipWorld0, viewNormal)
             End If
             Dim base As List(Of Double) = EvalResiduals(model, dragged, tipRest, tWorld, includeDrag)
-            Dim base0 As Double = ResNorm(base)
+            Dim baseNorm As Double = ResNorm(base)
             ' Converged once the stacked residual norm, closures weighted, is under 1e-5.
-            If base0 < ConvergeEps Then Exit For
+            If baseNorm < ConvergeEps Then Exit For
 
             Dim n As Integer = base.Count
             Dim p As Integer = prms.Count
@@ -348,7 +348,7 @@ Friend Module KinematicSolve
                     For j As Integer = 0 To p - 1 : ApplyDelta(prms(j), dx(j)) : Next
                     ' A trial counts only if it lowers the residual norm by a relative margin of
                     ' 1e-9, so a no-change step is refused.
-                    If ResNorm(EvalResiduals(model, dragged, tipRest, tWorld, includeDrag)) < base0 * 0.999999999 Then
+                    If ResNorm(EvalResiduals(model, dragged, tipRest, tWorld, includeDrag)) < baseNorm * 0.999999999 Then
                         ' Success relaxes damping by 3, floored at 1e-8; a refusal below raises it
                         ' by 5.
                         lambda = Math.Max(lambda / 3.0, 0.00000001)

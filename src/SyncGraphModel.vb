@@ -114,10 +114,10 @@ Friend Class SyncGraphModel
     ' ── Clusters (union-find on shared edges) ─────────────────────────
 
     Private Sub BuildClusters()
-        Dim idToEdge As New Dictionary(Of Guid, Integer)
+        Dim idToIndex As New Dictionary(Of Guid, Integer)
         Dim i As Integer
         For i = 0 To Links.Count - 1
-            idToEdge(Links(i).InstanceGuid) = i
+            idToIndex(Links(i).InstanceGuid) = i
         Next
 
         ' With no links this declares an empty array, and the loops below do nothing.
@@ -130,7 +130,7 @@ Friend Class SyncGraphModel
                 Dim j As Integer
                 ' Edges to links outside this fragment are ignored, so they never merge
                 ' clusters.
-                If idToEdge.TryGetValue(er.OtherId, j) Then Union(parent, i, j)
+                If idToIndex.TryGetValue(er.OtherId, j) Then Union(parent, i, j)
             Next
         Next
 

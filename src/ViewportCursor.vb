@@ -148,8 +148,8 @@ Module ViewportCursor
 
         ' Only the picked view's active viewport is calibrated, so the offset learned here is
         ' applied to whichever view is mapped later.
-        Dim vk As RhinoViewport = view.ActiveViewport
-        If vk Is Nothing Then
+        Dim vp As RhinoViewport = view.ActiveViewport
+        If vp Is Nothing Then
             Return
         End If
         For i As Integer = 0 To list.Count - 1
@@ -157,19 +157,19 @@ Module ViewportCursor
             Dim sp As Point = list(i)
             For m As Integer = 0 To 2
 
-                Dim c2 As Point
-                If Not TryMapMethod(view, vk, sp, m, c2) Then
+                Dim mapped As Point
+                If Not TryMapMethod(view, vp, sp, m, mapped) Then
                     Continue For
                 End If
-                Dim ek As Double = CDbl(trueClient.X) - c2.X
-                Dim ed As Double = CDbl(trueClient.Y) - c2.Y
-                Dim q As Double = ek * ek + ed * ed
+                Dim dx As Double = CDbl(trueClient.X) - mapped.X
+                Dim dy As Double = CDbl(trueClient.Y) - mapped.Y
+                Dim distSq As Double = dx * dx + dy * dy
                 ' A strict comparison lets the first candidate and method keep a tie.
-                If q < bestD Then
-                    bestD = q
-                    ' Example: true (105,40) and mapped (100,38) give offset (5,2) with q = 29.
-                    bestFx = CInt(ek)
-                    bestFy = CInt(ed)
+                If distSq < bestD Then
+                    bestD = distSq
+                    ' Example: true (105,40) and mapped (100,38) give offset (5,2) with distSq = 29.
+                    bestFx = CInt(dx)
+                    bestFy = CInt(dy)
                     bestM = m
                     bestC = i
                 End If
@@ -335,8 +335,8 @@ Module ViewportCursor
         ' preferences point at other sources.
         add(GetScreenMouse())
         Try
-            Dim st As Eto.Drawing.Point = Eto.Forms.Mouse.Position
-            add(New Point(st.X, st.Y))
+            Dim etoPos As Eto.Drawing.Point = Eto.Forms.Mouse.Position
+            add(New Point(etoPos.X, etoPos.Y))
         Catch
         End Try
         Try
@@ -344,16 +344,16 @@ Module ViewportCursor
         Catch
         End Try
 
-        Dim logic As Single = TryGetLogicalPixelSize()
+        Dim logicalScale As Single = TryGetLogicalPixelSize()
         ' Scaled candidates are added only when the scale differs from 1 by at least 5%. For
         ' example, with 1.5 a reading of (300,200) also gives (200,133) and (450,300).
-        If Math.Abs(logic - 1.0F) >= 0.05F Then
+        If Math.Abs(logicalScale - 1.0F) >= 0.05F Then
             ' Take a snapshot with ToArray, because add appends to raw and enumerating raw
             ' directly would throw. Scaled points come only from the original readings, never from
             ' each other.
             For Each base As Point In raw.ToArray()
-                add(New Point(CInt(CDbl(base.X) / logic), CInt(CDbl(base.Y) / logic)))
-                add(New Point(CInt(CDbl(base.X) * logic), CInt(CDbl(base.Y) * logic)))
+                add(New Point(CInt(CDbl(base.X) / logicalScale), CInt(CDbl(base.Y) / logicalScale)))
+                add(New Point(CInt(CDbl(base.X) * logicalScale), CInt(CDbl(base.Y) * logicalScale)))
             Next
         End If
 
