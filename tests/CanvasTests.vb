@@ -4,7 +4,7 @@ Imports Grasshopper.Kernel.Parameters
 Imports Grasshopper.Kernel.Special
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Jobs 4, 10, 11, 12 and 16: what the user does on the canvas.</summary>
+''' <summary>What the user does on the canvas: grip links, menus, ZUI inputs, slider links and drawing.</summary>
 Public Class CanvasTests
 
     <Fact>

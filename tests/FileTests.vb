@@ -2,7 +2,7 @@ Imports System.IO
 Imports Grasshopper.Kernel.Special
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Jobs 13 to 15: export, save and open, copy and paste.</summary>
+''' <summary>Export, save and open, copy and paste.</summary>
 Public Class FileTests
 
     Private Shared Sub Idle(n As Integer)

@@ -1,7 +1,7 @@
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Job 5: welded clusters, the joint tree from the root, closures fitted automatically; job 17:
-''' a removed part leaves the graph.</summary>
+''' <summary>Welded clusters, the joint tree from the root, closures fitted automatically; a removed
+''' part leaves the graph.</summary>
 Public Class PoseTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports Grasshopper.Kernel.Parameters
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Jobs 1 to 3: the plug-in loads; Links and Nodes solve from their inputs.</summary>
+''' <summary>The plug-in loads; Links and Nodes solve from their inputs.</summary>
 Public Class SolveTests
 
     <Fact>

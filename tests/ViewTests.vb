@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Grasshopper.Kernel.Parameters
 Imports GHConstrains.ConstraintHandles
 
-''' <summary>Jobs 6 to 9: what the user does and sees in the viewport.</summary>
+''' <summary>What the user does and sees in the viewport.</summary>
 Public Class ViewTests
 
     ''' <summary>Screen points along the straight way between two world points.</summary>
