@@ -167,10 +167,10 @@ Module ConstraintHandles
             DrawAxisLimitCircle(display, origin, axis, xRef, limRadius, ringCol)
 
             Dim activeHover As HandleKind = comp.HoverHandle
-            Dim mergeHoverMin As Boolean = activeHover = HandleKind.RotateLimitMin
-            Dim mergeHoverMax As Boolean = activeHover = HandleKind.RotateLimitMax
+            Dim hoverMin As Boolean = activeHover = HandleKind.RotateLimitMin
+            Dim hoverMax As Boolean = activeHover = HandleKind.RotateLimitMax
             DrawAxisLimitHandles(display, vp, origin, axis, xRef, posRadius, limRadius, a0, a1,
-                                 comp.DofRotateZ, ringCol, mergeHoverMin, mergeHoverMax)
+                                 comp.DofRotateZ, ringCol, hoverMin, hoverMax)
         End If
 
         Dim posAngle As Double = comp.DofRotateZ

@@ -421,7 +421,7 @@ Friend NotInheritable Class GraphMouse
                     Dim pad As Double = Math.Max(bb.Diagonal.Length * 0.02, 0.000001)
                     Dim pb As New BoundingBox(bb.Min, bb.Max)
                     pb.Inflate(pad)
-                    Dim pt0t1 As Interval = Interval.Unset
+                    Dim boxSpan As Interval = Interval.Unset
                     Dim tol As Double = 0.001
                     ' The document tolerance replaces the 0.001 default when a document is active.
                     ' Any failure reading it keeps the default.
@@ -429,9 +429,9 @@ Friend NotInheritable Class GraphMouse
                         If Not Rhino.RhinoDoc.ActiveDoc Is Nothing Then tol = Rhino.RhinoDoc.ActiveDoc.ModelAbsoluteTolerance
                     Catch
                     End Try
-                    If Intersect.Intersection.LineBox(infRay, pb, tol, pt0t1) AndAlso pt0t1.IsValid Then
-                        Dim samp As Point3d = infRay.PointAt(pt0t1.T0)
-                        ConsiderScreenHit(vp, cursor, pickRadiusSq, samp, ray, tipWorld, bestRayT, bestPxSq, hit)
+                    If Intersect.Intersection.LineBox(infRay, pb, tol, boxSpan) AndAlso boxSpan.IsValid Then
+                        Dim entryPt As Point3d = infRay.PointAt(boxSpan.T0)
+                        ConsiderScreenHit(vp, cursor, pickRadiusSq, entryPt, ray, tipWorld, bestRayT, bestPxSq, hit)
                     End If
                 End If
             Finally
@@ -452,13 +452,13 @@ Friend NotInheritable Class GraphMouse
         If dPx > pickRadiusSq Then Return
         ' Ray.Direction was unitized by the callers, so this dot product is the distance along the
         ' ray. Points behind the ray origin are rejected.
-        Dim rt As Double = ray.Direction * (worldPt - ray.Position)
-        If rt < 0.0 Then Return
+        Dim alongRay As Double = ray.Direction * (worldPt - ray.Position)
+        If alongRay < 0.0 Then Return
         ' A point more than 1e-9 nearer along the ray always wins. Within 1e-9 of the current
         ' best, the one nearer the cursor on screen wins. Mesh hits set bestPxSq to 0, so a screen
         ' hit at equal depth never displaces them.
-        If rt < bestRayT - 1.0E-9 OrElse (Math.Abs(rt - bestRayT) <= 1.0E-9 AndAlso dPx < bestPxSq) Then
-            bestRayT = rt
+        If alongRay < bestRayT - 1.0E-9 OrElse (Math.Abs(alongRay - bestRayT) <= 1.0E-9 AndAlso dPx < bestPxSq) Then
+            bestRayT = alongRay
             bestPxSq = dPx
             tipWorld = worldPt
             hit = True
